@@ -702,7 +702,7 @@ namespace Xceed.SSH.SFtp
 
                if( statusResponse.Code != SFtpConstants.StatusResponse.SSH_FX_EOF )
                {
-                  throw new SFtpStatusResponseException( statusResponse, "SFtp.ReadDirectory( <handle>) got a status: {1}: {2}.", statusResponse.Code, statusResponse.Message );
+                  throw new SFtpStatusResponseException( statusResponse, "SFtp.ReadDirectory( <handle>) got a status: {0}: {1}.", statusResponse.Code, statusResponse.Message );
                }
 
                break;

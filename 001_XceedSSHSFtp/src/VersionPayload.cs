@@ -64,7 +64,7 @@ namespace Xceed.SSH.SFtp
       this.ExtensionData.Clear();
 
       string Extension;
-      byte[] ExtensionData;
+      byte[] ExtensionData = null;
 
       try
       {
@@ -73,7 +73,7 @@ namespace Xceed.SSH.SFtp
         while( SSHString.TryRead( stream, Encoding.ASCII, out Extension, ref count ) )
         {
           this.Extensions.Add( Extension );
-          SSHString.Read( stream, out ExtensionData, ref count );
+          SSHString.Read( stream, ref ExtensionData, ref count );
           this.ExtensionData.Add( ExtensionData );
         }
       }
@@ -83,10 +83,10 @@ namespace Xceed.SSH.SFtp
         if( this.Extensions.Count == 0 )
         {
           // OpenSSH 2.1.1 does not send extensions and no other extensions are supported, so the version number has to be parse and servers downgraded
-          if( this.Version == SFtp.SFtpVersion3 )
+          if( this.Version == Constants.SFtpVersion3 )
           {
             // A version 3 reply with no extensions at all is treated as version 2.
-            this.Version = SFtp.SFtpVersion2;
+            this.Version = Constants.SFtpVersion2;
           }
         }
       }

@@ -49,10 +49,10 @@ namespace Xceed.SSH.SFtp
     {
       base.DoRead( stream, ref count );
 
-      SSHString.Read( stream, out this.Handle, ref count );
+      SSHString.Read( stream, ref this.Handle, ref count );
       this.Offset = SSHUInt64.Read( stream, ref count );
       // On read, Data holds the whole payload. DataOffset and DataCount are left unchanged.
-      SSHString.Read( stream, out this.Data, ref count );
+      SSHString.Read( stream, ref this.Data, ref count );
     }
 
     protected override int DoWrite( Stream stream )

@@ -454,7 +454,7 @@ namespace Xceed.SSH.Client
           // "<home>/docs".
           if( AbsoluteHomePathInternal == null )
           {
-            AbsoluteHomePathInternal = SFtpInternal.GetRealPath( "", SFtpConstants.RealPathControl.ReturnsAbsPathNoControls, ref homeAttributes );
+            AbsoluteHomePathInternal = SFtpInternal.GetRealPath( "", SFtpConstants.RealPathControl.ReturnsAbsPathNoControls, out homeAttributes );
 
             if( !AbsoluteHomePathInternal.EndsWith( "/", StringComparison.OrdinalIgnoreCase ) )
               AbsoluteHomePathInternal += "/";
@@ -463,7 +463,7 @@ namespace Xceed.SSH.Client
           path = AbsoluteHomePathInternal + path;
         }
 
-        realPath = SFtpInternal.GetRealPath( path, SFtpConstants.RealPathControl.ControlsResultsInTypeAndAttrs, false, true, ref responsePayload, ref attributes, ref sftpException );
+        realPath = SFtpInternal.GetRealPath( path, SFtpConstants.RealPathControl.ControlsResultsInTypeAndAttrs, false, true, out responsePayload, out attributes, out sftpException );
 
         // If the server gives no answer, the composed path is returned unresolved instead of
         // failing.

@@ -5,9 +5,7 @@ using System.Security.Cryptography;
 using System.Threading;
 using Xceed.SSH.Protocols;
 using Xceed.SSH.SFtp;
-using Xceed.Utils.Diagnostics;
 using Xceed.Utils.Streams;
-using Xceed.Utils.Tracing;
 using Xceed.SSH.Core;
 
 namespace Xceed.SSH.Client
@@ -200,6 +198,7 @@ namespace Xceed.SSH.Client
 
         if( m_data == null )
         {
+          SSHUInt32.Write( 4 + m_payloadSize, stream, ref count );
           SSHUInt32.Write( m_payloadSize, stream, ref count );
           m_payload.Write( stream, ref count );
         }
@@ -213,9 +212,9 @@ namespace Xceed.SSH.Client
 
       override public int ComputeWindowDataConsumption()
       {
-        // Must match what DoWrite emits after its 4-byte prefix: the whole payload when there is
-        // no slice, otherwise the slice count.
-        return ( m_data == null ) ? m_payloadSize : m_count;
+        // Must match what DoWrite emits after its 4-byte prefix: the length-prefixed payload when
+        // there is no slice, otherwise the slice count.
+        return ( m_data == null ) ? 4 + m_payloadSize : m_count;
       }
 
       /// <summary>
@@ -231,6 +230,7 @@ namespace Xceed.SSH.Client
             using( MemoryStream stream = new MemoryStream( m_payloadSize ) )
             {
               int totalCount = 0;
+              SSHUInt32.Write( m_payloadSize, stream, ref totalCount );
               m_payload.Write( stream, ref totalCount );
               m_data = stream.ToArray();
             }
@@ -254,7 +254,7 @@ namespace Xceed.SSH.Client
     protected int RecipientChannelInternal;
     protected int SenderChannelInternal;
     protected SSHPacketIOManager OuterPacketIOManagerInternal;
-    protected SFtp SFtpInternal;
+    protected Xceed.SSH.SFtp.SFtp SFtpInternal;
     #endregion
 
     #region Private Fields
@@ -275,7 +275,7 @@ namespace Xceed.SSH.Client
     /// Connects this manager on top of an open channel. The outer manager carries the bytes, while
     /// this one parses transfer packets from the outer channel's data.
     /// </summary>
-    public void DoConnect( SSHConnectionProtocolChannel channel, SSHPacketIOManager packetIOManager, SFtp sftp )
+    public void DoConnect( SSHConnectionProtocolChannel channel, SSHPacketIOManager packetIOManager, Xceed.SSH.SFtp.SFtp sftp )
     {
       // DO NOT call PacketIOManager.DoConnect
       // packetIOManager is the outer manager

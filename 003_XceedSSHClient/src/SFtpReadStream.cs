@@ -7,7 +7,7 @@ using Xceed.FileSystem;
 using Xceed.SSH.Core;
 using Xceed.SSH.Protocols;
 using Xceed.Utils.Streams;
-using Xceed.Utils.Tracing;
+using Xceed.SSH.SFtp;
 
 namespace Xceed.SSH.Client
 {

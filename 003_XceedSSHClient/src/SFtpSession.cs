@@ -6,7 +6,6 @@ using Xceed.FileSystem;
 using Xceed.SSH.Core;
 using Xceed.SSH.Protocols;
 using Xceed.SSH.SFtp;
-using Xceed.SSH.SFtp.Extensions;
 using Xceed.Utils.Paths;
 using Xceed.Utils.Streams;
 

@@ -497,7 +497,7 @@ namespace Xceed.SSH.Protocols
 
                         remoteWindow = this.CurrentRemoteWindowSizeClamped;
                         
-                        maxPacketDataBytes = ( maxMaxSegmentDataBytes <= remoteWindow ) 
+                        maxPacketDataBytes = ( maxMaxSegmentDataBytes <= remoteWindow ) || ( remoteWindow == 0 ) 
                                 ? maxMaxSegmentDataBytes 
                                 : (int) remoteWindow;
 

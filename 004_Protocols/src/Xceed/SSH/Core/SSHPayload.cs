@@ -1,0 +1,91 @@
+using System.IO;
+
+namespace Xceed.SSH.Core
+{
+    /// <summary>
+    /// Base of every structure read from or written to the wire. The public members run the
+    /// protected Do* hooks: DoWrite returns the bytes it wrote, DoRead adds the bytes it read to
+    /// count.
+    /// </summary>
+    public abstract class SSHPayload
+    {
+        public int GetCurrentSize()
+        {
+            return this.DoGetCurrentSize();
+        }
+
+        public void ReadPayload( Stream stream, ref int count )
+        {
+            this.DoRead( stream, ref count );
+        }
+
+        public void ReadPayload( byte[] data )
+        {
+            int count = 0;
+
+            this.DoRead( new MemoryStream( data, false ), ref count );
+        }
+
+        public int WritePayload( Stream stream )
+        {
+            return this.DoWrite( stream );
+        }
+
+        protected virtual int DoGetCurrentSize()
+        {
+            return 0;
+        }
+
+        protected abstract void DoRead( Stream stream, ref int count );
+
+        protected abstract int DoWrite( Stream stream );
+    }
+
+    /// <summary>
+    /// One SSH message: its ID byte followed by the body that DoWrite writes.
+    /// </summary>
+    public abstract class SSHPacketPayload : SSHPayload
+    {
+        public abstract byte ID
+        {
+            get;
+        }
+
+        /// <summary>
+        /// Counts the ID byte; derived payloads add their fields.
+        /// </summary>
+        protected override int DoGetCurrentSize()
+        {
+            return 1;
+        }
+
+        public void Write( Stream stream, ref int count )
+        {
+            stream.WriteByte( this.ID );
+            count += 1 + this.DoWrite( stream );
+        }
+
+        public byte[] GetBytes()
+        {
+            MemoryStream stream = new MemoryStream( this.GetCurrentSize() );
+            int count = 0;
+
+            this.Write( stream, ref count );
+
+            return stream.ToArray();
+        }
+    }
+
+    /// <summary>
+    /// The envelope that travels along the sender and receiver chains.
+    /// </summary>
+    public class SSHPacket
+    {
+        public SSHPacketPayload OpaquePayload;
+
+        public SSHPacket( SSHPacketPayload payload )
+        {
+            this.OpaquePayload = payload;
+        }
+    }
+}

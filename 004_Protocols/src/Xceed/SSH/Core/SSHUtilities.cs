@@ -1,0 +1,120 @@
+using System;
+using System.IO;
+using System.Threading;
+
+namespace Xceed.SSH.Core
+{
+    /// <summary>
+    /// Writes traces to a TextWriter; without one, traces are dropped unformatted.
+    /// </summary>
+    public class SSHTraceWriter : ISSHTraceWriter
+    {
+        protected TextWriter WriterInternal;
+
+        public SSHTraceWriter( TextWriter writer )
+        {
+            this.WriterInternal = writer;
+        }
+
+        public void Write( string format, params object[] args )
+        {
+            TextWriter writer = this.WriterInternal;
+
+            if( writer != null )
+            {
+                lock( writer )
+                {
+                    writer.Write( format, args );
+                }
+            }
+        }
+
+        public void WriteLine( string format, params object[] args )
+        {
+            TextWriter writer = this.WriterInternal;
+
+            if( writer != null )
+            {
+                lock( writer )
+                {
+                    writer.WriteLine( format, args );
+                }
+            }
+        }
+    }
+
+    /// <summary>
+    /// A packet sequence number (RFC 4253 section 6.4): uint32, wrapping after 2^32 packets.
+    /// </summary>
+    public class SSHSequenceNumberGenerator : ISSHSequenceNumberGenerator
+    {
+        private int m_sequenceNumber;
+
+        public int PacketSequenceNumber
+        {
+            get
+            {
+                return Volatile.Read( ref m_sequenceNumber );
+            }
+        }
+
+        public int Increment()
+        {
+            return Interlocked.Increment( ref m_sequenceNumber ) - 1;
+        }
+    }
+
+    public class SSHUtilityManager : ISSHUtilityManager
+    {
+        private static readonly byte[] s_emptyBuffer = new byte[ 0 ];
+
+        public byte[] EmptyBuffer
+        {
+            get
+            {
+                return s_emptyBuffer;
+            }
+        }
+    }
+
+    public class SSHConstants
+    {
+        /// <summary>
+        /// SSH message numbers (RFC 4250 section 4.1), named in traces.
+        /// </summary>
+        public enum PacketID : byte
+        {
+            SSH_MSG_DISCONNECT = 1,
+            SSH_MSG_IGNORE = 2,
+            SSH_MSG_UNIMPLEMENTED = 3,
+            SSH_MSG_DEBUG = 4,
+            SSH_MSG_SERVICE_REQUEST = 5,
+            SSH_MSG_SERVICE_ACCEPT = 6,
+            SSH_MSG_KEXINIT = 20,
+            SSH_MSG_NEWKEYS = 21,
+            SSH_MSG_KEXDH_INIT = 30,
+            SSH_MSG_KEXDH_REPLY = 31,
+            SSH_MSG_USERAUTH_REQUEST = 50,
+            SSH_MSG_USERAUTH_FAILURE = 51,
+            SSH_MSG_USERAUTH_SUCCESS = 52,
+            SSH_MSG_USERAUTH_BANNER = 53,
+            SSH_MSG_USERAUTH_INFO_REQUEST = 60,
+            SSH_MSG_USERAUTH_INFO_RESPONSE = 61,
+            SSH_MSG_CHANNEL_OPEN = 90,
+            SSH_MSG_CHANNEL_OPEN_CONFIRMATION = 91,
+            SSH_MSG_CHANNEL_OPEN_FAILURE = 92,
+            SSH_MSG_CHANNEL_WINDOW_ADJUST = 93,
+            SSH_MSG_CHANNEL_DATA = 94,
+            SSH_MSG_CHANNEL_EOF = 96,
+            SSH_MSG_CHANNEL_CLOSE = 97,
+            SSH_MSG_CHANNEL_REQUEST = 98,
+            SSH_MSG_CHANNEL_SUCCESS = 99,
+            SSH_MSG_CHANNEL_FAILURE = 100
+        }
+    }
+
+    public enum MessageCode : byte
+    {
+        SSH_MSG_CHANNEL_DATA = SSHConstants.PacketID.SSH_MSG_CHANNEL_DATA
+    }
+}

@@ -1,0 +1,126 @@
+using System;
+using System.IO;
+using System.IO.Pipes;
+using System.Linq;
+using System.Threading.Tasks;
+using Xceed.SSH.Core;
+using Xceed.SSH.Protocols;
+using Xunit;
+
+namespace Xceed.SSH.Tests
+{
+  /// <summary>
+  /// The transport and channel rules that run without a server: packets go through a pipe back
+  /// to the same connection.
+  /// </summary>
+  public class ProtocolTests
+  {
+    private class LoopbackIOProvider : ISSHIOProvider
+    {
+      private AnonymousPipeServerStream m_output = new AnonymousPipeServerStream( PipeDirection.Out );
+      private AnonymousPipeClientStream m_input;
+
+      public LoopbackIOProvider()
+      {
+        m_input = new AnonymousPipeClientStream( PipeDirection.In, m_output.ClientSafePipeHandle );
+      }
+
+      public void DoConnect( SSHConnectionManager connectionManager ) { }
+      public void DoDisconnect() { m_output.Dispose(); }
+      public Stream InputStream { get { return m_input; } }
+      public Stream OutputStream { get { return m_output; } }
+    }
+
+    /// <summary>
+    /// A connection that reads what it sends, past the identification exchange.
+    /// </summary>
+    private static SSHTransportLayerProtocol Loopback( out SSHConnectionManager connectionManager )
+    {
+      connectionManager = new SSHConnectionManager( new LoopbackIOProvider(), new SSHProtocolProvider(), new SSHUtilityManager() );
+      SSHTransportLayerProtocol transport = connectionManager.ProtocolManager.LayerProtocol<SSHTransportLayerProtocol>( null, false );
+      transport.Connect( connectionManager );
+
+      return transport;
+    }
+
+    [Fact]
+    public void BinaryPacketsRoundTripWithCipherAndMac()
+    {
+      SSHConnectionManager connectionManager;
+      SSHTransportLayerProtocol transport = Loopback( out connectionManager );
+      ISSHEncryptionAlgorithm cipher = new DefaultSSHEncryptionAlgorithmFactory().Create( "aes256-cbc" );
+      byte[] key = Enumerable.Range( 1, 64 ).Select( i => ( byte )i ).ToArray();
+
+      try
+      {
+        // The keys read back are those sent, installed when the NEWKEYS comes back.
+        transport.NewEncryptionAlgorithmServerToClient = new DefaultSSHEncryptionAlgorithmFactory().Create( "aes256-cbc" );
+        transport.NewDataIntegrityAlgorithmServerToClient = new HMacSha1DataIntegrityAlgorithm();
+        transport.NewEncryptionIVServerToClient = transport.NewEncryptionKeyServerToClient = transport.NewIntegrityKeyServerToClient = key;
+        transport.NewKeysReceivedEvent.Set();
+        transport.UseNewKeysClientToServer( connectionManager.PacketIOManager, null, null, null, null, cipher, new HMacSha1DataIntegrityAlgorithm(), null, key, key, key );
+
+        foreach( string name in new string[] { "a", new string( 'x', 1000 ), "" } )
+        {
+          ServiceAcceptPayload sent = new ServiceAcceptPayload();
+          sent.ServiceName = name;
+          connectionManager.PacketIOManager.SendPayload( sent );
+
+          Assert.Equal( name, connectionManager.PacketIOManager.ReceivePayload<ServiceAcceptPayload>().ServiceName );
+        }
+
+        Assert.True( transport.NewKeysInstalledEvent.WaitOne( 0 ) );
+      }
+      finally
+      {
+        connectionManager.PacketIOManager.DoDisconnect();
+        connectionManager.IOProvider.DoDisconnect();
+      }
+    }
+
+    [Fact]
+    public void NegotiationTakesTheFirstClientAlgorithmThatTheServerLists()
+    {
+      Assert.Equal( "b", SSHTransportLayerProtocol.Negotiate( new string[] { "a", "b", "c" }, new string[] { "c", "b" }, "MAC" ) );
+      Assert.Throws<SSHKeyExchangeException>( () => SSHTransportLayerProtocol.Negotiate( new string[] { "a" }, new string[] { "b" }, "MAC" ) );
+    }
+
+    [Fact]
+    public async Task ChannelSplitsDataLargerThanTheRemoteWindow()
+    {
+      SSHConnectionManager connectionManager;
+      Loopback( out connectionManager );
+      SSHPacketIOManager packetIOManager = connectionManager.PacketIOManager;
+      packetIOManager.AddPacketPayloadType<ChannelDataPayload>( ChannelDataPayload.PacketType );
+      packetIOManager.AllowSends();
+
+      SSHConnectionManager channelManager = new SSHConnectionManager( null, new SSHProtocolProvider(), new SSHUtilityManager() );
+      SSHConnectionProtocolChannel channel = new SSHConnectionProtocolChannel( new SSHConnectionProtocol( channelManager, null ), 0, 7, 3000, 1 << 20, 1 << 20 );
+      ChannelDataPayload payload = new ChannelDataPayload();
+      payload.RecipientChannel = 7;
+      payload.Data = Enumerable.Range( 0, 10000 ).Select( i => ( byte )i ).ToArray();
+
+      try
+      {
+        Task send = Task.Run( () => channel.SendPayload( packetIOManager, payload, false ) );
+        ChannelDataPayload first = packetIOManager.ReceivePayload<ChannelDataPayload>();
+
+        // The window is used up: the rest waits for the server's adjustment.
+        Assert.Equal( 3000, first.Data.Length );
+        Assert.NotSame( send, await Task.WhenAny( send, Task.Delay( 200 ) ) );
+        channel.AddToRemoteWindow( 100000 );
+
+        ChannelDataPayload rest = packetIOManager.ReceivePayload<ChannelDataPayload>();
+        await send;
+
+        Assert.Equal( payload.Data, first.Data.Concat( rest.Data ) );
+        Assert.Equal( 100000 + 3000 - 10000, channel.CurrentRemoteWindowSize );
+      }
+      finally
+      {
+        packetIOManager.DoDisconnect();
+        connectionManager.IOProvider.DoDisconnect();
+      }
+    }
+  }
+}
