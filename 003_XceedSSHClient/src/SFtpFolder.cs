@@ -365,7 +365,7 @@ namespace Xceed.SSH.Client
           }
 
           m_name = value;
-          m_fullName = newName;
+          m_fullName = newName + Path.DirectorySeparatorChar;
         }
         catch( SSHException sshEx )
         {

@@ -4,6 +4,7 @@ using System.Net.Sockets;
 using System.IO;
 
 using Xceed.SSH.Core;
+using Xceed.Utils.Streams;
 
 namespace Xceed.SSH.Client
 {
@@ -77,7 +78,11 @@ namespace Xceed.SSH.Client
           this.NetworkStreamInternal = new NetworkStream( socket, FileAccess.ReadWrite, false );
           // The proxy receives the host name rather than the resolved address, and the port of the
           // server endpoint.
-          proxy.Handshake( this.NetworkStreamInternal, this.ServerHostName, this.ServerEndPointInternal.Port );
+          byte[] remaining = proxy.Handshake( this.NetworkStreamInternal, this.ServerHostName, this.ServerEndPointInternal.Port );
+
+          // Bytes that the proxy client read past its reply are the server's first ones.
+          if( remaining != null )
+            this.InputStreamInternal = new PrefixedStream( this.NetworkStreamInternal, remaining );
         }
         else
         {
@@ -106,6 +111,8 @@ namespace Xceed.SSH.Client
 
     public void DoDisconnect()
     {
+      this.InputStreamInternal = null;
+
       if( this.NetworkStreamInternal != null )
       {
         this.NetworkStreamInternal.Close();
@@ -195,7 +202,7 @@ namespace Xceed.SSH.Client
     {
       get
       {
-        return this.NetworkStreamInternal;
+        return this.InputStreamInternal ?? this.NetworkStreamInternal;
       }
     }
 
@@ -223,5 +230,27 @@ namespace Xceed.SSH.Client
     protected string ServerHostNameInternal;
     protected Socket SocketInternal;
     protected System.Net.Sockets.NetworkStream NetworkStreamInternal;
+    protected Stream InputStreamInternal;
+
+    /// <summary>
+    /// Reads the given bytes first, then the inner stream.
+    /// </summary>
+    private class PrefixedStream : PassThroughStream
+    {
+      private MemoryStream m_prefix;
+
+      public PrefixedStream( Stream inner, byte[] prefix )
+        : base( inner )
+      {
+        m_prefix = new MemoryStream( prefix, false );
+      }
+
+      public override int Read( byte[] buffer, int offset, int count )
+      {
+        int read = m_prefix.Read( buffer, offset, count );
+
+        return ( read > 0 ) ? read : base.Read( buffer, offset, count );
+      }
+    }
   }
 }

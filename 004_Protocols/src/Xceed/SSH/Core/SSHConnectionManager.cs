@@ -87,7 +87,7 @@ namespace Xceed.SSH.Core
         {
             this.IOProviderInternal = ioProvider;
             this.UtilityManagerInternal = utilityManager;
-            this.TraceWriterInternal = new SSHTraceWriter( System.Environment.GetEnvironmentVariable( "SSH_TRACE" ) != null ? System.Console.Out : null ); // DEBUG-REMOVE
+            this.TraceWriterInternal = new SSHTraceWriter( null );
             this.PacketIOManagerInternal = new SSHPacketIOManager();
             this.SendSequenceNumberGeneratorInternal = new SSHSequenceNumberGenerator();
             this.ProtocolManagerInternal = new SSHProtocolManager( this, protocolProvider );

@@ -385,7 +385,7 @@ namespace Xceed.SSH.Core
             catch( Exception exception )
             {
                 if( !m_ended )
-                    this.TraceWriterInternal.WriteLine( "SSHPacketIOManager reader stops: {0}: {1}", exception.GetType().Name, exception ); //DEBUG
+                    this.TraceWriterInternal.WriteLine( "SSHPacketIOManager reader stops: {0}: {1}", exception.GetType().Name, exception.Message );
             }
 
             this.EndPacketStream();
