@@ -57,14 +57,6 @@ namespace Xceed.SSH.Client
       }
     }
 
-    public SSHClientConnectionManager ConnectionManager
-    {
-      get
-      {
-        return this.ConnectionManagerInternal;
-      }
-    }
-
     public bool Connected
     {
       get

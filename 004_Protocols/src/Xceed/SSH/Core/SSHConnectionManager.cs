@@ -87,7 +87,7 @@ namespace Xceed.SSH.Core
         {
             this.IOProviderInternal = ioProvider;
             this.UtilityManagerInternal = utilityManager;
-            this.TraceWriterInternal = new SSHTraceWriter( null );
+            this.TraceWriterInternal = new SSHNullTraceWriter();
             this.PacketIOManagerInternal = new SSHPacketIOManager();
             this.SendSequenceNumberGeneratorInternal = new SSHSequenceNumberGenerator();
             this.ProtocolManagerInternal = new SSHProtocolManager( this, protocolProvider );
@@ -100,7 +100,6 @@ namespace Xceed.SSH.Core
         public ISSHTraceWriter TraceWriter
         {
             get { return this.TraceWriterInternal; }
-            set { this.TraceWriterInternal = value; }
         }
 
         public ISSHUtilityManager UtilityManager
@@ -123,7 +122,6 @@ namespace Xceed.SSH.Core
         public int ReceivePayloadTimeout
         {
             get { return this.ReceivePayloadTimeoutInternal; }
-            set { this.ReceivePayloadTimeoutInternal = value; }
         }
 
         public SSHProtocolManager ProtocolManager

@@ -45,7 +45,7 @@ namespace Xceed.SSH.Core
 
         public SSHPacketIOManager()
         {
-            this.TraceWriterInternal = new SSHTraceWriter( null );
+            this.TraceWriterInternal = new SSHNullTraceWriter();
         }
 
         public SSHConnectionManager ConnectionManager

@@ -1,45 +1,18 @@
-using System;
-using System.IO;
 using System.Threading;
 
 namespace Xceed.SSH.Core
 {
     /// <summary>
-    /// Writes traces to a TextWriter; without one, traces are dropped unformatted.
+    /// The traces' sink by default: it drops them.
     /// </summary>
-    public class SSHTraceWriter : ISSHTraceWriter
+    public class SSHNullTraceWriter : ISSHTraceWriter
     {
-        protected TextWriter WriterInternal;
-
-        public SSHTraceWriter( TextWriter writer )
-        {
-            this.WriterInternal = writer;
-        }
-
         public void Write( string format, params object[] args )
         {
-            TextWriter writer = this.WriterInternal;
-
-            if( writer != null )
-            {
-                lock( writer )
-                {
-                    writer.Write( format, args );
-                }
-            }
         }
 
         public void WriteLine( string format, params object[] args )
         {
-            TextWriter writer = this.WriterInternal;
-
-            if( writer != null )
-            {
-                lock( writer )
-                {
-                    writer.WriteLine( format, args );
-                }
-            }
         }
     }
 
