@@ -354,13 +354,14 @@ namespace Xceed.SSH.Core
         {
             Stream stream = this.IOManagerInternal.InputStream;
 
+            // The receivers are all registered before the manager connects.
+            List<ISSHPacketReceiver> chain = new List<ISSHPacketReceiver>( m_receivers );
+            chain.Add( this );
+
             try
             {
                 while( !m_ended )
                 {
-                    List<ISSHPacketReceiver> chain = new List<ISSHPacketReceiver>( m_receivers );
-                    chain.Add( this );
-
                     IEnumerator<ISSHPacketReceiver> enumerator = chain.GetEnumerator();
                     SSHPacket packet = null;
                     int packetLength = 0;
