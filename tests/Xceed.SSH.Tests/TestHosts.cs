@@ -22,6 +22,7 @@ namespace Xceed.SSH.Tests
     public static readonly int HttpProxyNoAuthPort = int.Parse( Setting( "HTTP_PROXY_NOAUTH_TEST_PORT", "8889" ) );
     public static readonly int SocksPort = int.Parse( Setting( "SOCKS_TEST_PORT", "1080" ) );
     public static readonly int Socks5AuthPort = int.Parse( Setting( "SOCKS5_AUTH_TEST_PORT", "1081" ) );
+    public static readonly int MicrosocksPort = int.Parse( Setting( "MICROSOCKS_TEST_PORT", "1082" ) );
 
     private static string Setting( string name, string defaultValue )
     {
