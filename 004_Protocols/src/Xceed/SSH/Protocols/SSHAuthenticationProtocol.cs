@@ -215,7 +215,7 @@ namespace Xceed.SSH.Protocols
 
         public void Authenticate( string serviceName, string userName )
         {
-            this.Authenticate( this.CreateRequest( serviceName, userName, "none" ), null, null );
+            this.Authenticate( this.CreateRequest( serviceName, userName, "none" ), null );
         }
 
         public void Authenticate( string serviceName, string userName, string password )
@@ -227,7 +227,7 @@ namespace Xceed.SSH.Protocols
             SSHString.Write( password, Encoding.UTF8, data );
             request.MethodData = data.ToArray();
 
-            this.Authenticate( request, null, null );
+            this.Authenticate( request, null );
         }
 
         /// <summary>
@@ -255,7 +255,7 @@ namespace Xceed.SSH.Protocols
             SSHString.Write( algorithm.CreateSignature( publicKeyAuthenticationData.PublicKeyPayload, publicKeyAuthenticationData.PrivateKeyPayload, signed.ToArray() ), data );
             request.MethodData = data.ToArray();
 
-            this.Authenticate( request, null, null );
+            this.Authenticate( request, null );
         }
 
         /// <summary>
@@ -270,7 +270,7 @@ namespace Xceed.SSH.Protocols
             SSHString.Write( submethods ?? string.Empty, Encoding.UTF8, data );
             request.MethodData = data.ToArray();
 
-            this.Authenticate( request, userName, handler );
+            this.Authenticate( request, handler );
         }
 
         private UserAuthenticationRequestPayload CreateRequest( string serviceName, string userName, string methodName )
@@ -283,7 +283,7 @@ namespace Xceed.SSH.Protocols
             return request;
         }
 
-        private void Authenticate( UserAuthenticationRequestPayload request, string userName, KeyBoardInteractiveAuthenticationHandler handler )
+        private void Authenticate( UserAuthenticationRequestPayload request, KeyBoardInteractiveAuthenticationHandler handler )
         {
             SSHPacketIOManager packetIOManager = this.ConnectionManagerInternal.PacketIOManager;
 
@@ -312,7 +312,7 @@ namespace Xceed.SSH.Protocols
                     UserAuthenticationKeyboardInteractiveInfoResponsePayload response = new UserAuthenticationKeyboardInteractiveInfoResponsePayload( infoRequest.NumPrompts );
 
                     if( handler != null )
-                        handler( userName, infoRequest, response );
+                        handler( request.UserName, infoRequest, response );
 
                     packetIOManager.SendPayload( response );
                 }
