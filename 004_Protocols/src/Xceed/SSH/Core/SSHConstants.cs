@@ -1,55 +1,5 @@
-using System.Threading;
-
 namespace Xceed.SSH.Core
 {
-    /// <summary>
-    /// The traces' sink by default: it drops them.
-    /// </summary>
-    public class SSHNullTraceWriter : ISSHTraceWriter
-    {
-        public void Write( string format, params object[] args )
-        {
-        }
-
-        public void WriteLine( string format, params object[] args )
-        {
-        }
-    }
-
-    /// <summary>
-    /// A packet sequence number (RFC 4253 section 6.4): uint32, wrapping after 2^32 packets.
-    /// </summary>
-    public class SSHSequenceNumberGenerator : ISSHSequenceNumberGenerator
-    {
-        private int m_sequenceNumber;
-
-        public int PacketSequenceNumber
-        {
-            get
-            {
-                return Volatile.Read( ref m_sequenceNumber );
-            }
-        }
-
-        public int Increment()
-        {
-            return Interlocked.Increment( ref m_sequenceNumber ) - 1;
-        }
-    }
-
-    public class SSHUtilityManager : ISSHUtilityManager
-    {
-        private static readonly byte[] s_emptyBuffer = new byte[ 0 ];
-
-        public byte[] EmptyBuffer
-        {
-            get
-            {
-                return s_emptyBuffer;
-            }
-        }
-    }
-
     public class SSHConstants
     {
         /// <summary>
@@ -84,10 +34,5 @@ namespace Xceed.SSH.Core
             SSH_MSG_CHANNEL_SUCCESS = 99,
             SSH_MSG_CHANNEL_FAILURE = 100
         }
-    }
-
-    public enum MessageCode : byte
-    {
-        SSH_MSG_CHANNEL_DATA = SSHConstants.PacketID.SSH_MSG_CHANNEL_DATA
     }
 }

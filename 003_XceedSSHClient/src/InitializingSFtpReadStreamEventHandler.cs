@@ -1,0 +1,4 @@
+namespace Xceed.SSH.Client
+{
+  public delegate void InitializingSFtpReadStreamEventHandler( object sender, InitializingSFtpReadStreamEventArgs e );
+}

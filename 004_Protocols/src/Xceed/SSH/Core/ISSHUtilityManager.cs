@@ -1,0 +1,10 @@
+namespace Xceed.SSH.Core
+{
+    public interface ISSHUtilityManager
+    {
+        byte[] EmptyBuffer
+        {
+            get;
+        }
+    }
+}

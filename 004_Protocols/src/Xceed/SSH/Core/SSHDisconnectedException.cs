@@ -1,0 +1,10 @@
+namespace Xceed.SSH.Core
+{
+    public class SSHDisconnectedException : SSHException
+    {
+        public SSHDisconnectedException( string message )
+            : base( message )
+        {
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace Xceed.SSH.Protocols
+{
+    public interface ISSHCompressionAlgorithm
+    {
+        string Name
+        {
+            get;
+        }
+    }
+}

@@ -1,0 +1,25 @@
+using System.Security.Cryptography;
+
+namespace Xceed.SSH.Protocols
+{
+    public interface ISSHEncryptionAlgorithm
+    {
+        string Name
+        {
+            get;
+        }
+
+        SymmetricAlgorithm EncryptionAlgorithm
+        {
+            get;
+        }
+
+        /// <summary>
+        /// In bits.
+        /// </summary>
+        int IVSize
+        {
+            get;
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Xceed.SSH.Protocols
+{
+    public interface ISSHEncryptionAlgorithmFactory
+    {
+        ISSHEncryptionAlgorithm Create( string name );
+    }
+}

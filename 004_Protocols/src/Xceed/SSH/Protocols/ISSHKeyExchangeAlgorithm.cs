@@ -1,0 +1,10 @@
+namespace Xceed.SSH.Protocols
+{
+    public interface ISSHKeyExchangeAlgorithm
+    {
+        string Name
+        {
+            get;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace Xceed.SSH.Protocols
+{
+    public class NoneCompressionAlgorithm : ISSHCompressionAlgorithm
+    {
+        public string Name
+        {
+            get { return "none"; }
+        }
+    }
+}
