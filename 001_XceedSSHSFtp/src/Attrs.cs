@@ -27,11 +27,6 @@ namespace Xceed.SSH.SFtp
     protected const SFtpConstants.ValidAttributeFlags FlagsV6 = ( FlagsV5 | SFtpConstants.ValidAttributeFlags.AllocationSize | SFtpConstants.ValidAttributeFlags.TextHint | SFtpConstants.ValidAttributeFlags.MimeType | SFtpConstants.ValidAttributeFlags.LinkCount | SFtpConstants.ValidAttributeFlags.UntranslatedName | SFtpConstants.ValidAttributeFlags.ChangeTime );
     protected const SFtpConstants.ValidAttributeFlags TimeFlags = ( SFtpConstants.ValidAttributeFlags.AccessTime | SFtpConstants.ValidAttributeFlags.CreateTime | SFtpConstants.ValidAttributeFlags.ModifyTime | SFtpConstants.ValidAttributeFlags.ChangeTime );
 
-    /// <summary>
-    /// The attribute bits that the client knows; they count as valid when no mask says otherwise.
-    /// </summary>
-    protected const SFtpConstants.FileAttributeBits KnownFileAttributeBits = ( SFtpConstants.FileAttributeBits.ReadOnly | SFtpConstants.FileAttributeBits.System | SFtpConstants.FileAttributeBits.Hidden | SFtpConstants.FileAttributeBits.Archive | SFtpConstants.FileAttributeBits.Encrypted | SFtpConstants.FileAttributeBits.Compressed | SFtpConstants.FileAttributeBits.SparseFile );
-
     // POSIX file type bits of the permissions (S_IFMT and its values), the type's source up to
     // version 3.
     protected const uint S_IFMT = 0xF000;   // 0170000
@@ -96,15 +91,12 @@ namespace Xceed.SSH.SFtp
 
     /// <summary>
     /// The mask of the attribute bits that FileAttributes sets or clears (attrib-bits-valid, from
-    /// version 6 on). Where none was received or set, the bits that the client knows.
+    /// version 6 on).
     /// </summary>
     public SFtpConstants.FileAttributeBits? ValidFileAttributes
     {
       get
       {
-        if( ( this.ValidFileAttributesInternal == null ) && this.FileAttributes.HasValue )
-          return Attrs.KnownFileAttributeBits;
-
         return this.ValidFileAttributesInternal;
       }
 

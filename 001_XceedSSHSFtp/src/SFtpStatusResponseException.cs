@@ -5,10 +5,12 @@ namespace Xceed.SSH.SFtp
   /// </summary>
   public class SFtpStatusResponseException : SFtpException
   {
+    protected StatusResponsePayload StatusResponseInternal;
+
     public SFtpStatusResponseException( StatusResponsePayload statusResponse, string format, params object[] args )
       : base( string.Format( format, args ) )
     {
-      this.StatusResponse = statusResponse;
+      this.StatusResponseInternal = statusResponse;
     }
 
     /// <summary>
@@ -16,7 +18,10 @@ namespace Xceed.SSH.SFtp
     /// </summary>
     public StatusResponsePayload StatusResponse
     {
-      get;
+      get
+      {
+        return this.StatusResponseInternal;
+      }
     }
   }
 }

@@ -1,4 +1,3 @@
-using System;
 using System.Net;
 
 using Xceed.SSH.Core;
@@ -12,7 +11,6 @@ namespace Xceed.SSH.Client
   /// </summary>
   public class SSHClient
   {
-    public const int DefaultPort = 22;
     public const string ConnectionServiceName = "ssh-connection";
 
     protected SSHClientConnectionManager ConnectionManagerInternal;
@@ -89,11 +87,6 @@ namespace Xceed.SSH.Client
       }
     }
 
-    public void Connect( string hostName )
-    {
-      this.Connect( hostName, DefaultPort );
-    }
-
     /// <summary>
     /// Opens the connection: key exchange and the "ssh-userauth" service.
     /// </summary>
@@ -103,9 +96,6 @@ namespace Xceed.SSH.Client
       string name;
 
       SocketIOProvider.ComputeIPEndPoint( hostName, port, out endPoint, out name );
-
-      if( endPoint == null )
-        throw new SSHException( "No IPv4 address was found for '" + hostName + "'." );
 
       SocketIOProvider ioProvider = new SocketIOProvider();
       ioProvider.ServerEndPoint = endPoint;

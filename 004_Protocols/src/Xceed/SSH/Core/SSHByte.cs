@@ -21,9 +21,6 @@ namespace Xceed.SSH.Core
         /// </summary>
         public static byte[] ReadBytes( Stream stream, int length, ref int count )
         {
-            if( length < 0 )
-                throw new InvalidDataException( "Negative data length " + length );
-
             byte[] buffer = new byte[ length ];
             stream.ReadExactly( buffer, 0, length );
             count += length;

@@ -18,7 +18,6 @@ namespace Xceed.SSH.Core
 
         protected SSHConnectionManager ConnectionManagerInternal;
         protected ISSHIOManager IOManagerInternal;
-        protected SSHProtocolManager ProtocolManagerInternal;
         protected ISSHTraceWriter TraceWriterInternal;
 
         /// <summary>
@@ -86,7 +85,6 @@ namespace Xceed.SSH.Core
         {
             this.ConnectionManagerInternal = connectionManager;
             this.IOManagerInternal = ioManager;
-            this.ProtocolManagerInternal = protocolManager;
             this.TraceWriterInternal = connectionManager.TraceWriter;
 
             ioManager.DoConnect();

@@ -26,8 +26,7 @@ namespace Xceed.SSH.Protocols
 
         protected override int DoWrite( Stream stream )
         {
-            return base.DoWrite( stream ) + SSHUInt32.Write( this.SenderChannel, stream )
-              + SSHUInt32.Write( ( int )this.InitialWindowSize, stream ) + SSHUInt32.Write( ( int )this.MaximumPacketSize, stream );
+            throw new System.NotSupportedException();
         }
     }
 }

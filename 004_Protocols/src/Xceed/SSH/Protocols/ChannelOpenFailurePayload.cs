@@ -27,8 +27,7 @@ namespace Xceed.SSH.Protocols
 
         protected override int DoWrite( Stream stream )
         {
-            return base.DoWrite( stream ) + SSHUInt32.Write( this.ReasonCode, stream )
-              + SSHString.Write( this.Description, Encoding.UTF8, stream ) + SSHString.Write( this.LanguageTag, Encoding.ASCII, stream );
+            throw new System.NotSupportedException();
         }
     }
 }

@@ -23,10 +23,7 @@ namespace Xceed.SSH.Protocols
 
         protected override void DoRead( Stream stream, ref int count )
         {
-            this.ChannelType = SSHString.Read( stream, Encoding.ASCII, ref count );
-            this.SenderChannel = SSHUInt32.Read( stream, ref count );
-            this.InitialWindowSize = SSHUInt32.Read( stream, ref count );
-            this.MaximumPacketSize = SSHUInt32.Read( stream, ref count );
+            throw new System.NotSupportedException();
         }
 
         protected override int DoWrite( Stream stream )

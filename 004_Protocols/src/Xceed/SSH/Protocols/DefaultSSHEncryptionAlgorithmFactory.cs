@@ -18,9 +18,9 @@ namespace Xceed.SSH.Protocols
                     aes.KeySize = 256;
                     aes.Mode = CipherMode.CBC;
                     aes.Padding = PaddingMode.None;
-                    return new SSHEncryptionAlgorithm( name, aes );
+                    return new SSHEncryptionAlgorithm( aes );
                 case "none":
-                    return new SSHEncryptionAlgorithm( name, new NoneSymmetricAlgorithm() );
+                    return new SSHEncryptionAlgorithm( new NoneSymmetricAlgorithm() );
                 default:
                     return null;
             }

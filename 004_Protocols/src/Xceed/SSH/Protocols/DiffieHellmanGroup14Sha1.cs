@@ -25,11 +25,6 @@ namespace Xceed.SSH.Protocols
 
         private BigInteger m_x;
 
-        public string Name
-        {
-            get { return AlgorithmName; }
-        }
-
         /// <summary>
         /// Picks the secret x and returns e = g^x mod p.
         /// </summary>

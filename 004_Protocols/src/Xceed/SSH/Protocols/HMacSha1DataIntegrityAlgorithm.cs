@@ -12,11 +12,6 @@ namespace Xceed.SSH.Protocols
 
         private readonly KeyedHashAlgorithm m_algorithm = new HMACSHA1();
 
-        public string Name
-        {
-            get { return AlgorithmName; }
-        }
-
         public KeyedHashAlgorithm DataIntegrityAlgorithm
         {
             get { return m_algorithm; }

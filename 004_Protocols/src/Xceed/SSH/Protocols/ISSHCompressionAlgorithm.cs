@@ -2,9 +2,5 @@ namespace Xceed.SSH.Protocols
 {
     public interface ISSHCompressionAlgorithm
     {
-        string Name
-        {
-            get;
-        }
     }
 }

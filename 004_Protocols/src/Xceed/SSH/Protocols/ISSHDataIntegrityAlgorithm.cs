@@ -4,11 +4,6 @@ namespace Xceed.SSH.Protocols
 {
     public interface ISSHDataIntegrityAlgorithm
     {
-        string Name
-        {
-            get;
-        }
-
         KeyedHashAlgorithm DataIntegrityAlgorithm
         {
             get;

@@ -4,11 +4,6 @@ namespace Xceed.SSH.Protocols
 {
     public interface ISSHEncryptionAlgorithm
     {
-        string Name
-        {
-            get;
-        }
-
         SymmetricAlgorithm EncryptionAlgorithm
         {
             get;

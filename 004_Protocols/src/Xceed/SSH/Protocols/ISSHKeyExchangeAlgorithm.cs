@@ -2,9 +2,5 @@ namespace Xceed.SSH.Protocols
 {
     public interface ISSHKeyExchangeAlgorithm
     {
-        string Name
-        {
-            get;
-        }
     }
 }

@@ -20,7 +20,7 @@ namespace Xceed.SSH.Protocols
 
         protected override void DoRead( Stream stream, ref int count )
         {
-            this.E = SSHMPInt.Read( stream, ref count );
+            throw new System.NotSupportedException();
         }
 
         protected override int DoWrite( Stream stream )

@@ -29,7 +29,7 @@ namespace Xceed.SSH.Protocols
 
         protected override int DoWrite( Stream stream )
         {
-            return SSHString.Write( this.HostKey, stream ) + SSHMPInt.Write( this.F, stream ) + SSHString.Write( this.Signature, stream );
+            throw new System.NotSupportedException();
         }
     }
 }

@@ -4,18 +4,11 @@ namespace Xceed.SSH.Protocols
 {
     public class SSHEncryptionAlgorithm : ISSHEncryptionAlgorithm
     {
-        private readonly string m_name;
         private readonly SymmetricAlgorithm m_algorithm;
 
-        public SSHEncryptionAlgorithm( string name, SymmetricAlgorithm algorithm )
+        public SSHEncryptionAlgorithm( SymmetricAlgorithm algorithm )
         {
-            m_name = name;
             m_algorithm = algorithm;
-        }
-
-        public string Name
-        {
-            get { return m_name; }
         }
 
         public SymmetricAlgorithm EncryptionAlgorithm

@@ -48,6 +48,17 @@ namespace Xceed.SSH.Protocols
         protected int BlockSizeServerToClientInternal = 8;
         protected int ReceiveSequenceNumberInternal;
 
+        protected ISSHEncryptionAlgorithm NewEncryptionAlgorithmServerToClientInternal;
+        protected ISSHDataIntegrityAlgorithm NewDataIntegrityAlgorithmServerToClientInternal;
+        protected ISSHCompressionAlgorithm NewCompressionAlgorithmServerToClientInternal;
+        protected byte[] NewEncryptionIVServerToClientInternal;
+        protected byte[] NewEncryptionKeyServerToClientInternal;
+        protected byte[] NewIntegrityKeyServerToClientInternal;
+
+        protected int DisconnectReasonCodeInternal;
+        protected string DisconnectDescriptionInternal;
+        protected string DisconnectLanguageTagInternal;
+
         /// <summary>
         /// The client-to-server keys that take effect right after NEWKEYS is sent.
         /// </summary>
@@ -104,17 +115,41 @@ namespace Xceed.SSH.Protocols
             get { return this.NewKeysLockInternal; }
         }
 
-        public ISSHEncryptionAlgorithm NewEncryptionAlgorithmServerToClient { get; set; }
+        public ISSHEncryptionAlgorithm NewEncryptionAlgorithmServerToClient
+        {
+            get { return this.NewEncryptionAlgorithmServerToClientInternal; }
+            set { this.NewEncryptionAlgorithmServerToClientInternal = value; }
+        }
 
-        public ISSHDataIntegrityAlgorithm NewDataIntegrityAlgorithmServerToClient { get; set; }
+        public ISSHDataIntegrityAlgorithm NewDataIntegrityAlgorithmServerToClient
+        {
+            get { return this.NewDataIntegrityAlgorithmServerToClientInternal; }
+            set { this.NewDataIntegrityAlgorithmServerToClientInternal = value; }
+        }
 
-        public ISSHCompressionAlgorithm NewCompressionAlgorithmServerToClient { get; set; }
+        public ISSHCompressionAlgorithm NewCompressionAlgorithmServerToClient
+        {
+            get { return this.NewCompressionAlgorithmServerToClientInternal; }
+            set { this.NewCompressionAlgorithmServerToClientInternal = value; }
+        }
 
-        public byte[] NewEncryptionIVServerToClient { get; set; }
+        public byte[] NewEncryptionIVServerToClient
+        {
+            get { return this.NewEncryptionIVServerToClientInternal; }
+            set { this.NewEncryptionIVServerToClientInternal = value; }
+        }
 
-        public byte[] NewEncryptionKeyServerToClient { get; set; }
+        public byte[] NewEncryptionKeyServerToClient
+        {
+            get { return this.NewEncryptionKeyServerToClientInternal; }
+            set { this.NewEncryptionKeyServerToClientInternal = value; }
+        }
 
-        public byte[] NewIntegrityKeyServerToClient { get; set; }
+        public byte[] NewIntegrityKeyServerToClient
+        {
+            get { return this.NewIntegrityKeyServerToClientInternal; }
+            set { this.NewIntegrityKeyServerToClientInternal = value; }
+        }
 
         /// <summary>
         /// Set once the server-to-client values above are staged (or the exchange failed).
@@ -135,11 +170,23 @@ namespace Xceed.SSH.Protocols
         /// <summary>
         /// The SSH_MSG_DISCONNECT sent when the connection closes; 0 sends none.
         /// </summary>
-        public int DisconnectReasonCode { get; set; }
+        public int DisconnectReasonCode
+        {
+            get { return this.DisconnectReasonCodeInternal; }
+            set { this.DisconnectReasonCodeInternal = value; }
+        }
 
-        public string DisconnectDescription { get; set; }
+        public string DisconnectDescription
+        {
+            get { return this.DisconnectDescriptionInternal; }
+            set { this.DisconnectDescriptionInternal = value; }
+        }
 
-        public string DisconnectLanguageTag { get; set; }
+        public string DisconnectLanguageTag
+        {
+            get { return this.DisconnectLanguageTagInternal; }
+            set { this.DisconnectLanguageTagInternal = value; }
+        }
 
         #endregion
 
@@ -186,9 +233,6 @@ namespace Xceed.SSH.Protocols
             {
                 if( value < 0 )
                     throw new SSHDisconnectedException( "The server closed the connection before identifying itself." );
-
-                if( line.Length > 8192 )
-                    throw new SSHException( "The server's identification line is too long." );
 
                 if( value != '\r' )
                     line.Append( ( char )value );

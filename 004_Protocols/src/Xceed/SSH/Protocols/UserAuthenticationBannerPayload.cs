@@ -24,7 +24,7 @@ namespace Xceed.SSH.Protocols
 
         protected override int DoWrite( Stream stream )
         {
-            return SSHString.Write( this.Message, Encoding.UTF8, stream ) + SSHString.Write( this.LanguageTag, Encoding.ASCII, stream );
+            throw new System.NotSupportedException();
         }
     }
 }

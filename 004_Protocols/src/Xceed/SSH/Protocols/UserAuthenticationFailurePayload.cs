@@ -26,7 +26,7 @@ namespace Xceed.SSH.Protocols
 
         protected override int DoWrite( Stream stream )
         {
-            return SSHNameList.Write( this.AuthenticationsThatCanContinue, stream ) + SSHBool.Write( this.PartialSuccess, stream );
+            throw new System.NotSupportedException();
         }
     }
 }
