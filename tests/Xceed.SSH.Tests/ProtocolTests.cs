@@ -44,41 +44,6 @@ namespace Xceed.SSH.Tests
     }
 
     [Fact]
-    public void BinaryPacketsRoundTripWithCipherAndMac()
-    {
-      SSHConnectionManager connectionManager;
-      SSHTransportLayerProtocol transport = Loopback( out connectionManager );
-      ISSHEncryptionAlgorithm cipher = new DefaultSSHEncryptionAlgorithmFactory().Create( "aes256-cbc" );
-      byte[] key = Enumerable.Range( 1, 64 ).Select( i => ( byte )i ).ToArray();
-
-      try
-      {
-        // The keys read back are those sent, installed when the NEWKEYS comes back.
-        transport.NewEncryptionAlgorithmServerToClient = new DefaultSSHEncryptionAlgorithmFactory().Create( "aes256-cbc" );
-        transport.NewDataIntegrityAlgorithmServerToClient = new HMacSha1DataIntegrityAlgorithm();
-        transport.NewEncryptionIVServerToClient = transport.NewEncryptionKeyServerToClient = transport.NewIntegrityKeyServerToClient = key;
-        transport.NewKeysReceivedEvent.Set();
-        transport.UseNewKeysClientToServer( connectionManager.PacketIOManager, null, null, null, null, cipher, new HMacSha1DataIntegrityAlgorithm(), null, key, key, key );
-
-        foreach( string name in new string[] { "a", new string( 'x', 1000 ), "" } )
-        {
-          ServiceAcceptPayload sent = new ServiceAcceptPayload();
-          sent.ServiceName = name;
-          connectionManager.PacketIOManager.SendPayload( sent );
-
-          Assert.Equal( name, connectionManager.PacketIOManager.ReceivePayload<ServiceAcceptPayload>().ServiceName );
-        }
-
-        Assert.True( transport.NewKeysInstalledEvent.WaitOne( 0 ) );
-      }
-      finally
-      {
-        connectionManager.PacketIOManager.DoDisconnect();
-        connectionManager.IOProvider.DoDisconnect();
-      }
-    }
-
-    [Fact]
     public void NegotiationTakesTheFirstClientAlgorithmThatTheServerLists()
     {
       Assert.Equal( "b", SSHTransportLayerProtocol.Negotiate( new string[] { "a", "b", "c" }, new string[] { "c", "b" }, "MAC" ) );

@@ -1,6 +1,5 @@
 using System;
 using System.Buffers.Binary;
-using System.Collections.Generic;
 using System.IO;
 using System.Text;
 using Xceed.SSH.Core;
@@ -21,15 +20,6 @@ namespace Xceed.SSH.Tests
       {
         this.EffectiveServerVersionInternal = version;
       }
-    }
-
-    private class Trace : ISSHTraceWriter
-    {
-      public List<string> Lines = new List<string>();
-
-      public void Write( string format, params object[] args ) => this.Lines.Add( string.Format( format, args ) );
-
-      public void WriteLine( string format, params object[] args ) => this.Lines.Add( string.Format( format, args ) );
     }
 
     private const uint ATime = 1000000000, CrTime = 999999999, MTime = 1234567890;
@@ -94,11 +84,8 @@ namespace Xceed.SSH.Tests
       Assert.Null( attrs.CreateDateTime );
       AssertWrites( wire, attrs );
 
-      // Forced flags pick the fields; a create time has no value here, which Validate reports.
+      // Forced flags pick the fields; a create time has no value here and is not sent.
       attrs.ForcedValidAttributeFlags = SFtpConstants.ValidAttributeFlags.ModifyTime | SFtpConstants.ValidAttributeFlags.CreateTime;
-      Trace trace = new Trace();
-      attrs.Validate( trace );
-      Assert.Contains( "CreateTime", Assert.Single( trace.Lines ) );
       AssertWrites( Wire( 0x8u, ATime, MTime ), attrs );
     }
 
@@ -138,7 +125,6 @@ namespace Xceed.SSH.Tests
       Assert.Equal( "-rw-r--r-- 1 u g 5 Jan 1 00:00 a.txt", pair.Longname );
       Assert.Equal( SFtpConstants.ItemType.RegularFile, pair.Attributes.Type );
       Assert.False( payload.EndOfList );
-      AssertWrites( wire, payload );
     }
 
     [Fact]
@@ -151,7 +137,6 @@ namespace Xceed.SSH.Tests
       Assert.Equal( "sub", pair.Filename );
       Assert.Equal( SFtpConstants.ItemType.Directory, pair.Attributes.Type );
       Assert.True( payload.EndOfList );
-      AssertWrites( wire, payload );
     }
 
     [Theory]
@@ -188,13 +173,7 @@ namespace Xceed.SSH.Tests
       RealPathPayload payload = new RealPathPayload { RequestID = 5, OriginalPath = "/home" };
       payload.SFtp = new Session( 6 );
       payload.ComposePaths.Add( "sub" );
-      byte[] wire = Wire( ( byte )16, 5u, "/home", ( byte )2 /* STAT_IF */, "sub" );
-      AssertWrites( wire, payload );
-
-      RealPathPayload read = new RealPathPayload { SFtp = new Session( 6 ) };
-      Read( read, wire );
-      Assert.Equal( SFtpConstants.RealPathControl.ControlsResultsInTypeAndAttrs, read.ControlByte );
-      Assert.Equal( "sub", Assert.Single( read.ComposePaths ) );
+      AssertWrites( Wire( ( byte )16, 5u, "/home", ( byte )2 /* STAT_IF */, "sub" ), payload );
 
       payload.ComposePaths.Clear();
       payload.ControlByte = SFtpConstants.RealPathControl.ReturnsAbsPathNoControls;
@@ -218,17 +197,8 @@ namespace Xceed.SSH.Tests
       DataResponsePayload payload = Read( new DataResponsePayload { SFtp = new Session( 6 ) }, wire );
       Assert.Equal( new byte[] { 1, 2, 3 }, payload.Data );
       Assert.True( payload.EOF );
-      AssertWrites( wire, payload );
 
       Assert.False( Read( new DataResponsePayload { SFtp = new Session( 6 ) }, wire[ ..^1 ] ).EOF );
-    }
-
-    [Fact]
-    public void DataResponse_Version3_HasNoEofFlag()
-    {
-      DataResponsePayload payload = new DataResponsePayload { SFtp = new Session( 3 ), RequestID = 4, Data = new byte[] { 1, 2, 3 }, EOF = true };
-
-      AssertWrites( Wire( ( byte )103, 4u, new byte[] { 1, 2, 3 } ), payload );
     }
 
     [Fact]

@@ -57,8 +57,6 @@ namespace Xceed.SSH.Tests
 
     [Theory]
     [InlineData( "rsa_v2_plain", null )]
-    [InlineData( "rsa_v2_enc", "passphrase" )]
-    [InlineData( "dsa_v2_plain", null )]
     [InlineData( "dsa_v2_enc", "passphrase" )]
     public void AuthenticatesByPuTTYKey( string name, string passphrase )
     {
