@@ -30,7 +30,7 @@ setup() {
   echo "$TEST_USER:$TEST_PASS"   | chpasswd
   echo "$PROXY_USER:$PROXY_PASS" | chpasswd
 
-  mkdir -p $H/sshd $H/proftpd $H/keys $H/ppk $H/tinyproxy $H/dante $RUN $LOG
+  mkdir -p $H/sshd $H/proftpd $H/ppk $H/tinyproxy $H/dante $RUN $LOG
   mkdir -p /run/sshd && chmod 755 /run/sshd            # sshd privilege-separation dir
   local t
   for t in rsa ecdsa dsa ed25519; do                   # sshd host keys (OpenSSH format)
@@ -38,8 +38,6 @@ setup() {
   for t in rsa ecdsa dsa; do                           # mod_sftp host keys (PEM format)
     [ -f $H/proftpd/host_${t}_key ] || ssh-keygen -q -m PEM -t $t -N '' -C proftpd-$t -f $H/proftpd/host_${t}_key; done
   chmod 600 $H/sshd/*_key $H/proftpd/*_key
-  [ -f $H/keys/id_rsa ] || ssh-keygen -q -t rsa -b 2048 -N '' -C test-rsa -f $H/keys/id_rsa
-  [ -f $H/keys/id_dsa ] || ssh-keygen -q -t dsa -N '' -C test-dsa -f $H/keys/id_dsa
 
   # PuTTY keys, old format "PuTTY-User-Key-File-2"; *_enc.ppk use aes256-cbc + $PPK_PASS
   : > $H/ppk/empty.pass; printf '%s\n' "$PPK_PASS" > $H/ppk/secret.pass
@@ -51,14 +49,12 @@ setup() {
       [ -f $f.ppk ] || puttygen -q -t $k -b $bits -C ppk2-$k-$pass --ppk-param version=2 \
                          --new-passphrase $pf -o $f.ppk </dev/null 2>/dev/null
       puttygen $f.ppk -O public-openssh -o $f.pub --old-passphrase $pf </dev/null
-      puttygen $f.ppk -O private-openssh -o $f.openssh --old-passphrase $pf --new-passphrase $H/ppk/empty.pass </dev/null
-      chmod 600 $f.openssh
     done
   done
 
   # authorized keys: OpenSSH format for sshd, RFC4716 format for mod_sftp
   local home; home=$(getent passwd $TEST_USER | cut -d: -f6)
-  local pubs="$H/keys/id_rsa.pub $H/keys/id_dsa.pub $H/ppk/rsa_v2_plain.pub $H/ppk/rsa_v2_enc.pub $H/ppk/dsa_v2_plain.pub $H/ppk/dsa_v2_enc.pub"
+  local pubs="$H/ppk/rsa_v2_plain.pub $H/ppk/rsa_v2_enc.pub $H/ppk/dsa_v2_plain.pub $H/ppk/dsa_v2_enc.pub"
   install -d -m 700 -o $TEST_USER -g $TEST_USER $home/.ssh $home/.sftp
   cat $pubs > $home/.ssh/authorized_keys
   for k in $pubs; do ssh-keygen -e -f $k; done > $home/.sftp/authorized_keys

@@ -1,6 +1,5 @@
 // Stand-in for the maker's Xceed.FileSystem library: the file base class, written for this
 // project from its callers (SFtpFile, PuTTYPrivateKeyFile).
-using System;
 using System.IO;
 
 namespace Xceed.FileSystem

@@ -1,6 +1,5 @@
 // Stand-in for the maker's Xceed.FileSystem library: batch updates, event contexts and the
 // licenser, written for this project from its callers (SFtpFile, SFtpFolder, Client Licenser.cs).
-using System;
 using System.ComponentModel;
 
 namespace Xceed.FileSystem

@@ -1,7 +1,5 @@
 // Stand-in for the maker's Xceed.Utils library: path helpers (Xceed.Utils.Paths), written for this
 // project from its callers (SFtpClient, SFtpSession).
-using System;
-
 namespace Xceed.Utils.Paths
 {
   /// <summary>
