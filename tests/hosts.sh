@@ -78,32 +78,19 @@ HostKey $H/sshd/ssh_host_dsa_key
 HostKey $H/sshd/ssh_host_ed25519_key
 PidFile $RUN/sshd.pid
 LogLevel VERBOSE
-UseDNS no
-PermitRootLogin no
-StrictModes yes
 MaxAuthTries 20
 MaxSessions 50
 MaxStartups 100:30:200
-LoginGraceTime 60
 UsePAM yes
 PasswordAuthentication yes
 KbdInteractiveAuthentication yes
-PubkeyAuthentication yes
-PermitEmptyPasswords no
 AuthorizedKeysFile .ssh/authorized_keys
 # legacy algorithms on top of the defaults ("+" appends)
 HostKeyAlgorithms +ssh-rsa,ssh-dss
 PubkeyAcceptedAlgorithms +ssh-rsa,ssh-dss
-KexAlgorithms +diffie-hellman-group1-sha1,diffie-hellman-group14-sha1,diffie-hellman-group-exchange-sha1
-Ciphers +aes128-cbc,aes192-cbc,aes256-cbc,3des-cbc
-MACs +hmac-sha1-96,hmac-md5,hmac-md5-96
-AllowTcpForwarding yes
-AllowStreamLocalForwarding yes
-GatewayPorts no
-PermitTunnel no
-X11Forwarding no
+KexAlgorithms +diffie-hellman-group14-sha1
+Ciphers +aes256-cbc
 PrintMotd no
-AcceptEnv LANG LC_*
 # small, so that a large upload crosses a key exchange that the server starts
 RekeyLimit 1M
 Subsystem sftp internal-sftp
@@ -147,8 +134,6 @@ LoadModule          mod_sftp_pam.c
   # keys must be RFC4716 ("ssh-keygen -e") - OpenSSH one-line keys are NOT matched
   SFTPAuthorizedUserKeys file:~/.sftp/authorized_keys
   SFTPCompression   delayed
-  # also offer diffie-hellman-group1-sha1 (off by default)
-  SFTPOptions       AllowWeakDH
   # versionSelect is on by default; vendorID is off by default
   SFTPExtensions    +vendorID +versionSelect
   # default is already 1-6; stated explicitly for every client

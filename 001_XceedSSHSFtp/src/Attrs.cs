@@ -390,8 +390,8 @@ namespace Xceed.SSH.SFtp
 
       if( Attrs.Has( flags, SFtpConstants.ValidAttributeFlags.OwnerGroup ) )
       {
-        size += SSHString.Write( this.OwnerInternal ?? string.Empty, Encoding.UTF8, stream );
-        size += SSHString.Write( this.GroupInternal ?? string.Empty, Encoding.UTF8, stream );
+        size += SSHString.Write( this.OwnerInternal, Encoding.UTF8, stream );
+        size += SSHString.Write( this.GroupInternal, Encoding.UTF8, stream );
       }
 
       if( Attrs.Has( flags, SFtpConstants.ValidAttributeFlags.Permissions ) )

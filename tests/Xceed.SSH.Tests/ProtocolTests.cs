@@ -33,13 +33,10 @@ namespace Xceed.SSH.Tests
     /// <summary>
     /// A connection that reads what it sends, past the identification exchange.
     /// </summary>
-    private static SSHTransportLayerProtocol Loopback( out SSHConnectionManager connectionManager )
+    private static void Loopback( out SSHConnectionManager connectionManager )
     {
       connectionManager = new SSHConnectionManager( new LoopbackIOProvider(), new SSHProtocolProvider(), new SSHUtilityManager() );
-      SSHTransportLayerProtocol transport = connectionManager.ProtocolManager.LayerProtocol<SSHTransportLayerProtocol>( null, false );
-      transport.Connect( connectionManager );
-
-      return transport;
+      connectionManager.ProtocolManager.LayerProtocol<SSHTransportLayerProtocol>( null, false ).Connect( connectionManager );
     }
 
     [Fact]

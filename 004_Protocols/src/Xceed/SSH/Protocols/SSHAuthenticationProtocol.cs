@@ -91,7 +91,7 @@ namespace Xceed.SSH.Protocols
             MemoryStream data = new MemoryStream();
 
             SSHString.Write( string.Empty, Encoding.ASCII, data );
-            SSHString.Write( submethods ?? string.Empty, Encoding.UTF8, data );
+            SSHString.Write( submethods, Encoding.UTF8, data );
             request.MethodData = data.ToArray();
 
             this.Authenticate( request, handler );

@@ -261,8 +261,8 @@ namespace Xceed.SSH.Protocols
 
             DisconnectPayload payload = new DisconnectPayload();
             payload.ReasonCode = this.DisconnectReasonCode;
-            payload.Description = this.DisconnectDescription ?? string.Empty;
-            payload.LanguageTag = this.DisconnectLanguageTag ?? string.Empty;
+            payload.Description = this.DisconnectDescription;
+            payload.LanguageTag = this.DisconnectLanguageTag;
 
             this.PacketIOManagerInternal.SendPayload( payload );
         }

@@ -33,7 +33,7 @@ namespace Xceed.SSH.Protocols
             int count = SSHUInt32.Write( this.Responses.Length, stream );
 
             foreach( string response in this.Responses )
-                count += SSHString.Write( response ?? string.Empty, Encoding.UTF8, stream );
+                count += SSHString.Write( response, Encoding.UTF8, stream );
 
             return count;
         }
