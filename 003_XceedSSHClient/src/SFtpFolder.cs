@@ -183,6 +183,9 @@ namespace Xceed.SSH.Client
           || ( m_info.FileAttributes != attr ) )
         {
           m_info.FileAttributes = attr;
+          // A default valid mask is supplied when the server never gave one, so that the written
+          // bits are taken as meaningful.
+          m_info.ValidFileAttributes = m_info.ValidFileAttributes ?? SFtpSession.DefaultValidFileAttributes;
           // Adds Attrs to the forced flags so EndUpdate knows to push it. Flags already recorded
           // by other setters are kept by OR-ing.
           m_info.ForcedValidAttributeFlags = m_info.ForcedValidAttributeFlags.GetValueOrDefault() | SFtpConstants.ValidAttributeFlags.Attrs;

@@ -39,6 +39,8 @@ namespace Xceed.SSH.Tests
       Assert.False( folder.Exists );
       folder.Create();
       Assert.True( folder.Exists );
+      folder.Attributes = FileAttributes.Hidden;
+      Assert.Equal( FileAttributes.Hidden | FileAttributes.Directory, folder.Attributes );
 
       folder.GetFile( "f.txt" ).Create();
       folder.GetFolder( "sub" ).Create();
