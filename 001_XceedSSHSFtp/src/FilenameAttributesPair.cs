@@ -21,6 +21,7 @@ namespace Xceed.SSH.SFtp
     {
       this.Version = version;
       this.Attributes = new Attrs();
+      this.Attributes.Version = version;
     }
 
     public static int GetSize( FilenameAttributesPair filenameAttributesPair )

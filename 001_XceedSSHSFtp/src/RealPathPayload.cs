@@ -68,15 +68,19 @@ namespace Xceed.SSH.SFtp
       this.OriginalPath = Core.SSHString.Read( stream, System.Text.Encoding.UTF8, ref count );
       if( this.VersionInternal >= Constants.SFtpVersion6 )
       {
-        // From version 6 the control byte is read as required, and at most one compose path is
-        // read.
-        this.ControlByte = ( SFtpConstants.RealPathControl )Core.SSHByte.Read( stream, ref count );
+        // From version 6 the control byte and the compose paths are optional; they are read up
+        // to the end of the message.
         this.ComposePaths.Clear();
-        // A message ending after the control byte leaves ComposePaths empty.
+        // A message ending after the path leaves no control byte, and one ending after the
+        // control byte leaves ComposePaths empty.
         try
         {
-          string path = Core.SSHString.Read( stream, System.Text.Encoding.UTF8, ref count );
-          this.ComposePaths.Add( path );
+          this.ControlByte = ( SFtpConstants.RealPathControl )Core.SSHByte.Read( stream, ref count );
+          while( true )
+          {
+            string path = Core.SSHString.Read( stream, System.Text.Encoding.UTF8, ref count );
+            this.ComposePaths.Add( path );
+          }
         }
         catch( EndOfStreamException )
         {

@@ -243,6 +243,7 @@ namespace Xceed.SSH.SFtp
       public void Disconnect()
       {
          PacketIOManagerInternal = null;
+         EffectiveServerVersionInternal = -1;
       }
 
       #region CanonicalizePath ( SSH_FXP_REALPATH )
@@ -304,7 +305,7 @@ namespace Xceed.SSH.SFtp
                string longName = response.FilenameAttributesPairs[ 0 ].Longname;
 
                // Customer API requirement...
-               if( getAttributes && ( EffectiveServerVersionInternal < 6 ) )
+               if( getAttributes && ( EffectiveServerVersion < 6 ) )
                {
                   attributes = GetItemAttributes( path2, SFtpConstants.ValidAttributeFlags.None );
                }
@@ -654,15 +655,22 @@ namespace Xceed.SSH.SFtp
       #region READ/WRITE ( SSH_FXP_READDIR & SSH_FXP_READ/SSH_FXP_WRITE)
       #region Directory Read Methods
       /// <summary>
-      /// If reading throws, CloseHandle is skipped and the directory handle stays open.
+      /// The directory handle is closed even if reading throws.
       /// </summary>
       public NameResponsePayload[] ReadDirectory( string path )
       {
          byte[] handle = OpenDirectory( path );
 
-         NameResponsePayload[] entries = ReadDirectory( handle );
+         NameResponsePayload[] entries;
 
-         CloseHandle( handle );
+         try
+         {
+            entries = ReadDirectory( handle );
+         }
+         finally
+         {
+            CloseHandle( handle );
+         }
 
          return ( entries );
       }

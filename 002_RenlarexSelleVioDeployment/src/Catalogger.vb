@@ -53,10 +53,11 @@ Public NotInheritable Class Catalogger
             Dim strEnum As Specialized.StringEnumerator = excludePaths.GetEnumerator()
             While (strEnum.MoveNext())
                 Dim path As String = strEnum.Current
-                ' The match is an ordinal, case-sensitive prefix test on the full path. An entry
-                ' also skips any sibling whose path merely begins with the same text, and the
-                ' starting folder itself can be excluded, leaving the dataset unchanged.
-                If (info.FullName.IndexOf(path, StringComparison.Ordinal) = 0) Then
+                ' The match is an ordinal, case-sensitive test on the full path: the folder
+                ' itself or one inside it, not a sibling whose name merely begins with the same
+                ' text. The starting folder itself can be excluded, leaving the dataset unchanged.
+                Dim folder As String = path.TrimEnd(System.IO.Path.DirectorySeparatorChar)
+                If (info.FullName = folder OrElse info.FullName.StartsWith(folder & System.IO.Path.DirectorySeparatorChar, StringComparison.Ordinal)) Then
                     Exit Sub
                 End If
             End While
@@ -174,10 +175,13 @@ Public NotInheritable Class Catalogger
         End Try
 
         Using hash As SHA1Managed = New SHA1Managed()
-            hash.ComputeHash(stream)
-            ' The stream is closed once hashing finishes. Hash is read afterwards, since it is
-            ' only set by ComputeHash.
-            stream.Dispose()
+            Try
+                hash.ComputeHash(stream)
+            Finally
+                ' The stream is closed once hashing finishes or fails. Hash is read afterwards,
+                ' since it is only set by ComputeHash.
+                stream.Dispose()
+            End Try
 
             hashBytes = hash.Hash
         End Using
@@ -185,9 +189,9 @@ Public NotInheritable Class Catalogger
         Dim hexHash As StringBuilder = New StringBuilder()
         Dim h As Byte
         For Each h In hashBytes
-            ' X1 means at least one hex digit, so 0x0A gives "A" while 0xAB gives "AB". The 20
-            ' SHA-1 bytes therefore yield a 20 to 40 character string.
-            hexHash.Append(String.Format("{0:X1}", h))
+            ' X2 gives two hex digits a byte, so 0x0A gives "0A". The 20 SHA-1 bytes therefore
+            ' yield a 40 character string.
+            hexHash.Append(String.Format("{0:X2}", h))
         Next
         Return hexHash.ToString()
     End Function

@@ -239,68 +239,72 @@ namespace Xceed.SSH.Client
 
         AsyncReceiveState state = new AsyncReceiveState();
 
-        // A single read is expected to hold at least the start of the reply. Zero bytes means the
-        // proxy closed the connection.
-        int count = socketStream.Read( state.Buffer, 0, state.Buffer.Length );
-        if( count == 0 )
-        {
-          throw new SSHProxyClientException( "An IO error occurred while receiving an HTTP proxy reply." );
-        }
-
         byte[] remainingBuffer = null;
-        // Bytes are decoded to text as UTF-8 for line parsing. Leftover bytes are re-encoded
-        // later, so non-text bytes may not round-trip exactly.
-        state.AddBuffer( count, null );
-
         string line = null;
         HttpReply reply = null;
-        while( ( line = state.ReadLine() ) != null )
+
+        // Reads until the headers are complete. Zero bytes means the proxy closed the connection.
+        do
         {
-          if( reply == null )
-            reply = new HttpReply();
-
-          reply.AddLine( line );
-
-          // The reply becomes complete at the blank line that ends the headers. Everything still
-          // cached after that is body or tunnel data.
-          if( reply.Type != HttpReplyType.Incomplete )
+          int count = socketStream.Read( state.Buffer, 0, state.Buffer.Length );
+          if( count == 0 )
           {
-            remainingBuffer = state.GetRemainingBuffer( null );
+            throw new SSHProxyClientException( "An IO error occurred while receiving an HTTP proxy reply." );
+          }
 
-            if( ( remainingBuffer == null )
-              || ( remainingBuffer.Length == 0 )
-              || ( reply.ContentLength <= 0 ) )
+          // Bytes are decoded to text as Latin-1 for line parsing, one character a byte, so the
+          // leftover bytes are re-encoded exactly.
+          state.AddBuffer( count, null );
+
+          while( ( line = state.ReadLine() ) != null )
+          {
+            if( reply == null )
+              reply = new HttpReply();
+
+            reply.AddLine( line );
+
+            // The reply becomes complete at the blank line that ends the headers. Everything still
+            // cached after that is body or tunnel data.
+            if( reply.Type != HttpReplyType.Incomplete )
             {
+              remainingBuffer = state.GetRemainingBuffer( null );
+
+              if( ( remainingBuffer == null )
+                || ( remainingBuffer.Length == 0 )
+                || ( reply.ContentLength <= 0 ) )
+              {
+                break;
+              }
+
+              // Keeps at most Content-Length bytes as the body. For example, with 30 bytes left
+              // over and a Content-Length of 20, 20 bytes go to the reply and 10 are returned as
+              // tunnel data.
+              int contentToStoreLength = remainingBuffer.Length;
+              if( contentToStoreLength > reply.ContentLength )
+                contentToStoreLength = reply.ContentLength;
+
+              reply.AddContent( remainingBuffer, 0, contentToStoreLength );
+
+              if( contentToStoreLength < remainingBuffer.Length )
+              {
+                byte[] oldRemainingBuffer = remainingBuffer;
+                remainingBuffer = new byte[ oldRemainingBuffer.Length - contentToStoreLength ];
+                Buffer.BlockCopy( oldRemainingBuffer, contentToStoreLength, remainingBuffer, 0, remainingBuffer.Length );
+              }
+              else
+              {
+                remainingBuffer = null;
+              }
               break;
             }
-
-            // Keeps at most Content-Length bytes as the body. For example, with 30 bytes left over
-            // and a Content-Length of 20, 20 bytes go to the reply and 10 are returned as tunnel
-            // data.
-            int contentToStoreLength = remainingBuffer.Length;
-            if( contentToStoreLength > reply.ContentLength )
-              contentToStoreLength = reply.ContentLength;
-
-            reply.AddContent( remainingBuffer, 0, contentToStoreLength );
-
-            if( contentToStoreLength < remainingBuffer.Length )
-            {
-              byte[] oldRemainingBuffer = remainingBuffer;
-              remainingBuffer = new byte[ oldRemainingBuffer.Length - contentToStoreLength ];
-              Buffer.BlockCopy( oldRemainingBuffer, contentToStoreLength, remainingBuffer, 0, remainingBuffer.Length );
-            }
-            else
-            {
-              remainingBuffer = null;
-            }
-            break;
           }
         }
+        while( ( reply == null ) || ( reply.Type == HttpReplyType.Incomplete ) );
 
         int readCount = 0;
 
-        // Keeps reading until the headers are complete and the declared body has arrived. Once
-        // complete, the read size is limited to the missing body bytes.
+        // Keeps reading until the declared body has arrived. The read size is limited to the
+        // missing body bytes.
         do
         {
           readCount = ( ( reply.Content == null ) ? 0 : reply.Content.Length );
@@ -308,15 +312,19 @@ namespace Xceed.SSH.Client
 
           if( reply.Type != HttpReplyType.Incomplete )
           {
-            bufferCount = ( reply.ContentLength - readCount );
+            bufferCount = Math.Min( bufferCount, reply.ContentLength - readCount );
           }
 
           if( bufferCount == 0 )
             break;
 
-          // The bytes read here are neither appended to the reply nor parsed, and the read count
-          // is not checked.
-          socketStream.Read( state.Buffer, 0, bufferCount );
+          int count = socketStream.Read( state.Buffer, 0, bufferCount );
+          if( count == 0 )
+          {
+            throw new SSHProxyClientException( "An IO error occurred while receiving an HTTP proxy reply." );
+          }
+
+          reply.AddContent( state.Buffer, 0, count );
         }
         while( ( reply.Type == HttpReplyType.Incomplete ) || ( readCount < reply.ContentLength ) );
 
@@ -405,7 +413,7 @@ namespace Xceed.SSH.Client
           throw new SSHProxyClientException( "Byte count out of range." );
 
         if( encoding == null )
-          encoding = Encoding.UTF8;
+          encoding = Encoding.Latin1;
 
         m_cache.Append( encoding.GetString( m_buffer, 0, count ) );
       }
@@ -416,7 +424,7 @@ namespace Xceed.SSH.Client
           return null;
 
         if( encoding == null )
-          encoding = Encoding.UTF8;
+          encoding = Encoding.Latin1;
 
         return encoding.GetBytes( m_cache.ToString() );
       }
@@ -425,10 +433,11 @@ namespace Xceed.SSH.Client
       {
         string s = m_cache.ToString();
         // Lines end at CR, and a directly following LF is consumed with it. A bare LF is not
-        // treated as a line end.
+        // treated as a line end. A CR that ends the cache waits for the next read, which may
+        // start with its LF.
         int index = s.IndexOf( '\r' );
 
-        if( index == -1 )
+        if( ( index == -1 ) || ( index == ( s.Length - 1 ) ) )
           return null;
 
         try

@@ -240,9 +240,9 @@ namespace Xceed.SSH.Client
               {
                 try
                 {
-                  // NumberStyles.None rejects signs and spaces. A header such as "Content-Length:
-                  // 12 " therefore leaves the length at 0, and the body is not read.
-                  m_contentLength = Int32.Parse( contentLengthMatch.Value, NumberStyles.None, CultureInfo.InvariantCulture );
+                  // Signs are rejected; spaces around the number, as in "Content-Length:  12 ",
+                  // are allowed.
+                  m_contentLength = Int32.Parse( contentLengthMatch.Value, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite, CultureInfo.InvariantCulture );
                 }
                 catch
                 {

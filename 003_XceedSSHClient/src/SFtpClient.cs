@@ -219,7 +219,7 @@ namespace Xceed.SSH.Client
       // pointing at the given client.
       SshClientInternal = sshClient;
       ConnectionProtocolInternal = sshClient.ConnectionProtocol;
-      PacketIOManagerInternal = sshClient.ConnectionProtocol.ConnectionManager.PacketIOManager;
+      PacketIOManagerInternal = sshClient.ConnectionProtocol?.ConnectionManager.PacketIOManager;
 
       SSHConnectionProtocol connection = sshClient.ConnectionProtocol;
 
@@ -271,8 +271,7 @@ namespace Xceed.SSH.Client
       }
       catch( Exception )
       {
-        // Disconnect returns at once unless SFtp reports connected, so a failure during the
-        // handshake may leave the channel open.
+        // Disconnect closes the channel even though SFtp never reported connected.
         this.Disconnect();
         throw;
       }
@@ -284,7 +283,7 @@ namespace Xceed.SSH.Client
     /// </summary>
     public void Disconnect()
     {
-      if( !Connected )
+      if( SFtpInternal == null )
         return;
 
       ISSHTraceWriter traceWriter = PacketIOManagerInternal.ConnectionManager.TraceWriter;
@@ -519,14 +518,19 @@ namespace Xceed.SSH.Client
     {
       path = ToSftpPath( path );
 
-      // The forced flags are swapped in only for this call. They are not restored if the server
-      // call throws.
+      // The forced flags are swapped in only for this call, and restored even if the server call
+      // throws.
       SFtpConstants.ValidAttributeFlags? prevForcedValidAttributeFlags = attributes.ForcedValidAttributeFlags;
       attributes.ForcedValidAttributeFlags = desiredAttributes;
 
-      SFtpInternal.SetItemAttributes( path, attributes );
-
-      attributes.ForcedValidAttributeFlags = prevForcedValidAttributeFlags;
+      try
+      {
+        SFtpInternal.SetItemAttributes( path, attributes );
+      }
+      finally
+      {
+        attributes.ForcedValidAttributeFlags = prevForcedValidAttributeFlags;
+      }
     }
 
     public bool FileExists( string path )
@@ -699,6 +703,9 @@ namespace Xceed.SSH.Client
 
     public long DownloadFile( string remotePath, Stream localStream, byte[] buffer, int offset, int count )
     {
+      if( buffer == null )
+        throw new ArgumentNullException( "buffer" );
+
       if( offset < 0 )
         throw new ArgumentOutOfRangeException( "offset" );
 
@@ -711,9 +718,6 @@ namespace Xceed.SSH.Client
       long total = 0;
       if( count == 0 )
         return total;
-
-      if( buffer == null )
-        throw new ArgumentNullException( "buffer" );
 
       if( localStream == null )
         localStream = Stream.Null;

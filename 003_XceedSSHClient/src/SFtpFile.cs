@@ -167,7 +167,7 @@ namespace Xceed.SSH.Client
           Attrs info = this.m_sftpSession.SFtpClient.GetFileAttributes( m_fullName, SFtpSession.DefaultSFtpAttributes );
           if( info != null )
           {
-            this.m_info = info;
+            this.m_info = SFtpSession.KeepStagedAttributes( info, this.m_info );
           }
           else
           {
@@ -218,7 +218,7 @@ namespace Xceed.SSH.Client
           Attrs info = this.m_sftpSession.SFtpClient.GetFileAttributes( m_fullName, SFtpSession.DefaultSFtpAttributes );
           if( info != null )
           {
-            this.m_info = info;
+            this.m_info = SFtpSession.KeepStagedAttributes( info, this.m_info );
             if( !m_info.CreateDateTime.HasValue )
               this.m_info.CreateDateTime = DateTime.MinValue;
           }
@@ -250,7 +250,7 @@ namespace Xceed.SSH.Client
           Attrs info = this.m_sftpSession.SFtpClient.GetFileAttributes( m_fullName, SFtpSession.DefaultSFtpAttributes );
           if( info != null )
           {
-            this.m_info = info;
+            this.m_info = SFtpSession.KeepStagedAttributes( info, this.m_info );
             if( !m_info.AccessDateTime.HasValue )
               this.m_info.AccessDateTime = DateTime.MinValue;
           }
@@ -280,7 +280,7 @@ namespace Xceed.SSH.Client
           Attrs info = this.m_sftpSession.SFtpClient.GetFileAttributes( m_fullName, SFtpSession.DefaultSFtpAttributes );
           if( info != null )
           {
-            this.m_info = info;
+            this.m_info = SFtpSession.KeepStagedAttributes( info, this.m_info );
             if( !m_info.ModifyDateTime.HasValue )
               this.m_info.ModifyDateTime = DateTime.MinValue;
           }
@@ -375,7 +375,7 @@ namespace Xceed.SSH.Client
           Attrs info = this.m_sftpSession.SFtpClient.GetFileAttributes( m_fullName, SFtpSession.DefaultSFtpAttributes );
           if( info != null )
           {
-            this.m_info = info;
+            this.m_info = SFtpSession.KeepStagedAttributes( info, this.m_info );
             if( !m_info.Size.HasValue )
               this.m_info.Size = -1;
           }
@@ -635,13 +635,12 @@ namespace Xceed.SSH.Client
                                                            this.m_info,
                                                            (SFtpConstants.ValidAttributeFlags)this.m_info.ForcedValidAttributeFlags );
         }
-        catch( SFtpStatusResponseException )
+        finally
         {
+          // The staged flags are cleared even after a failure, which reaches the caller, so a
+          // rejected change isn't retried at the next EndUpdate.
+          this.m_info.ForcedValidAttributeFlags = null;
         }
-
-        // The staged flags are cleared even after a failure, so a rejected change isn't retried at
-        // the next EndUpdate.
-        this.m_info.ForcedValidAttributeFlags = null;
       }
     }
     #endregion

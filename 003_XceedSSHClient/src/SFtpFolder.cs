@@ -162,7 +162,7 @@ namespace Xceed.SSH.Client
 
           if( info != null )
           {
-            m_info = info;
+            m_info = SFtpSession.KeepStagedAttributes( info, m_info );
           }
           else
           {
@@ -216,7 +216,7 @@ namespace Xceed.SSH.Client
 
           if( info != null )
           {
-            m_info = info;
+            m_info = SFtpSession.KeepStagedAttributes( info, m_info );
             // The server may not report a creation time. Storing MinValue keeps the getter from
             // asking the server again on every read.
             if( ! m_info.CreateDateTime.HasValue )
@@ -254,7 +254,7 @@ namespace Xceed.SSH.Client
 
           if( info != null )
           {
-            m_info = info;
+            m_info = SFtpSession.KeepStagedAttributes( info, m_info );
             // Caches MinValue when the server has no access time, so repeated reads do not hit the
             // network again.
             if( !m_info.AccessDateTime.HasValue )
@@ -291,7 +291,7 @@ namespace Xceed.SSH.Client
 
           if( info != null )
           {
-            m_info = info;
+            m_info = SFtpSession.KeepStagedAttributes( info, m_info );
             // Caches MinValue when the server has no modify time, so repeated reads do not hit the
             // network again.
             if( !m_info.ModifyDateTime.HasValue )
@@ -588,14 +588,13 @@ namespace Xceed.SSH.Client
         try
         {
           // Sends only the attribute groups that the setters marked. A status error from the
-          // server is swallowed, and the pending flags are still cleared.
+          // server reaches the caller, and the pending flags are still cleared.
           m_sftpSession.SFtpClient.SetFolderAttributes( m_fullName, m_info, m_info.ForcedValidAttributeFlags.Value );
         }
-        catch( SFtpStatusResponseException )
+        finally
         {
+          m_info.ForcedValidAttributeFlags = null;
         }
-
-        m_info.ForcedValidAttributeFlags = null;
       }
     }
 

@@ -169,9 +169,9 @@ namespace Xceed.SSH.Client
             false,
             m_endRead );
 
-          // negative timeout  => no timeout
+          // negative timeout  => no timeout; the bytes copied so far are still returned
           if( payload == null )
-            return 0;
+            return bytesRead;
 
           byte[] source = payload.Data;
           lock( m_lock )

@@ -505,13 +505,13 @@ namespace Xceed.SSH.Client
     public static FileAttributes ToFileSystemFileAttributes( Attrs attributes )
     {
       // When no flag applies, the result stays zero and is then turned into Normal, except on the
-      // early return below, which gives zero.
+      // early return below, which gives zero for a file.
       FileAttributes result = ( FileAttributes ) 0;
 
       // If the attributes contains Flags that doesn't use the Sftp protocol version of this session,
-      // there's no valid information to convert, so return immediately.
+      // there's no valid information to convert but the item type, so return immediately.
       if( (attributes.ValidAttributeFlags & SFtpConstants.ValidAttributeFlags.FileAttributes ) == 0 )
-        return result;
+        return ( attributes.Type == SFtpConstants.ItemType.Folder ) ? FileAttributes.Directory : result;
 
       // This assumes ValidFileAttributes and FileAttributes both have values whenever the
       // FileAttributes flag is set. If either is null, .Value throws.
@@ -591,6 +591,37 @@ namespace Xceed.SSH.Client
         result |= SFtpConstants.FileAttributeBits.Encrypted;
 
       return result;
+    }
+
+    /// <summary>
+    /// Keeps the changes that a batch update staged in an item's cached attributes, and not yet
+    /// written, in the attributes fetched from the server to replace them.
+    /// </summary>
+    /// <param name="info">Attributes fetched from the server</param>
+    /// <param name="staged">The cached attributes</param>
+    /// <returns>The fetched attributes</returns>
+    internal static Attrs KeepStagedAttributes( Attrs info, Attrs staged )
+    {
+      SFtpConstants.ValidAttributeFlags forced = staged.ForcedValidAttributeFlags.GetValueOrDefault();
+
+      if( ( forced & SFtpConstants.ValidAttributeFlags.FileAttributes ) != 0 )
+      {
+        info.FileAttributes = staged.FileAttributes;
+        info.ValidFileAttributes = staged.ValidFileAttributes;
+      }
+
+      if( ( forced & SFtpConstants.ValidAttributeFlags.CreateTime ) != 0 )
+        info.CreateDateTime = staged.CreateDateTime;
+
+      if( ( forced & SFtpConstants.ValidAttributeFlags.AccessTime ) != 0 )
+        info.AccessDateTime = staged.AccessDateTime;
+
+      if( ( forced & SFtpConstants.ValidAttributeFlags.ModifyTime ) != 0 )
+        info.ModifyDateTime = staged.ModifyDateTime;
+
+      info.ForcedValidAttributeFlags = staged.ForcedValidAttributeFlags;
+
+      return info;
     }
     #endregion
 

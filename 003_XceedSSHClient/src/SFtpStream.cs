@@ -52,8 +52,9 @@ namespace Xceed.SSH.Client
  
     public override void Close()
     {
-      // Only an owned handle is closed; a borrowed handle stays open for its owner.
-      if( m_ownHandle )
+      // Only an owned handle is closed; a borrowed handle stays open for its owner. A second close
+      // finds the handle closed already.
+      if( m_ownHandle && ( SFtpClientInternal != null ) )
       {
         SFtpClientInternal.CloseHandle( HandleInternal );
         HandleInternal = null;
@@ -135,7 +136,8 @@ namespace Xceed.SSH.Client
 
       try
       {
-        // A length of -1 cast to ulong becomes a huge value, so no clamping applies in that case.
+        // A length of -1 cast to ulong becomes a huge value, so no clamping applies in that case,
+        // and seeking from the end is refused.
         totalLength = ( ulong )ObtainLength( true );
       }
       catch( Exception ex )
@@ -144,7 +146,7 @@ namespace Xceed.SSH.Client
       }
       
 
-      // Negative absolute offsets clamp to 0; every result is clamped to the file length, so
+      // Positions before the start clamp to 0; every result is clamped to the file length, so
       // seeking past the end stops at the end.
       if( origin == SeekOrigin.Begin )
       {
@@ -157,9 +159,8 @@ namespace Xceed.SSH.Client
       {
         if( offset < 0 )
         {
-          // Arithmetic is unsigned, so moving before the start wraps to a huge value, which the
-          // length clamp then turns into the end of the file.
-          newPosition = currentPosition - ( ulong )( -offset );
+          // Moving before the start stops at the start, as a negative absolute offset does.
+          newPosition = ( ( ulong )( -offset ) > currentPosition ) ? 0 : currentPosition - ( ulong )( -offset );
         }
         else
         {
@@ -168,9 +169,12 @@ namespace Xceed.SSH.Client
       }
       else if( origin == SeekOrigin.End )
       {
+        if( ( long )totalLength < 0 )
+          throw new NotSupportedException( "Cannot obtain stream length. It is needed in order to Seek()" );
+
         if( offset < 0 )
         {
-          newPosition = totalLength - ( ulong )( -offset );
+          newPosition = ( ( ulong )( -offset ) > totalLength ) ? 0 : totalLength - ( ulong )( -offset );
         }
         else
         {

@@ -31,7 +31,7 @@ Public Class CataloggerTests
             Assert.True(rows("sub").Directory)
             Assert.Equal(rows("sub").FileId, rows("b.txt").ParentFileId)
             Assert.Equal(3L, rows("a.txt").Length)
-            Assert.Equal("A9993E36476816ABA3E25717850C26C9CD0D89D", rows("a.txt").HashCode)
+            Assert.Equal("A9993E364706816ABA3E25717850C26C9CD0D89D", rows("a.txt").HashCode)
             Assert.Equal(File.GetLastWriteTimeUtc(Path.Combine(root, "a.txt")).ToFileTimeUtc(), rows("a.txt").LastWrite)
             Assert.Equal(2, ds.FileVersion.Rows.Count)
             Assert.All(ds.FileVersion.Rows.Cast(Of FileSet.FileVersionRow)(), Sub(v) Assert.Equal(0, v.Major))

@@ -39,6 +39,7 @@ namespace Xceed.SSH.Tests
       Assert.False( folder.Exists );
       folder.Create();
       Assert.True( folder.Exists );
+      Assert.Equal( FileAttributes.Directory, folder.Attributes );
       folder.Attributes = FileAttributes.Hidden;
       Assert.Equal( FileAttributes.Hidden | FileAttributes.Directory, folder.Attributes );
 
@@ -92,6 +93,7 @@ namespace Xceed.SSH.Tests
       SFtpFile sftpFile = ( SFtpFile )file;
       sftpFile.BeginUpdate();
       file.LastWriteDateTime = written;
+      Assert.False( file.Attributes.HasFlag( FileAttributes.ReadOnly ) );
       file.Attributes = FileAttributes.ReadOnly;
       Assert.NotEqual( written, m_fixture.Client.GetFileAttributes( m_fixture.PathOf( "view.txt" ), SFtpConstants.ValidAttributeFlags.None ).ModifyDateTime );
       sftpFile.EndUpdate();

@@ -77,30 +77,44 @@ namespace Xceed.SSH.Tests
 
       SSHProxyClientException notHttp = Assert.Throws<SSHProxyClientException>( () => Handshake( "SSH-2.0-OpenSSH\r\n" ) );
       Assert.IsType<SSHProxyClientException>( notHttp.InnerException );
+
+      // A reply that arrives over several reads, and server bytes that are not text.
+      Assert.Equal( "deny", Encoding.ASCII.GetString( HttpRefusal( "HTTP/1.1 407 Denied\r\nContent-Length: 4\r\n\r\ndeny", 5 ).Content ) );
+      Assert.Equal( "\u0000\u0080\u00ff", Handshake( "HTTP/1.1 200 OK\r\n\r\n\u0000\u0080\u00ff" ) );
     }
 
-    private static HttpReply HttpRefusal( string replyText )
+    private static HttpReply HttpRefusal( string replyText, int readSize = int.MaxValue )
     {
-      SSHProxyClientException exception = Assert.Throws<SSHProxyClientException>( () => Handshake( replyText ) );
+      SSHProxyClientException exception = Assert.Throws<SSHProxyClientException>( () => Handshake( replyText, readSize ) );
 
       return Assert.IsType<HttpReplyException>( exception.InnerException ).Reply;
     }
 
-    private static string Handshake( string replyText )
+    // The reply's characters are its bytes (Latin-1), as are those of the returned string.
+    private static string Handshake( string replyText, int readSize = int.MaxValue )
     {
-      byte[] remaining = new HttpProxyClient( TestHosts.Host ).Handshake( new ProxyStream( replyText ), "server", 22 );
+      byte[] remaining = new HttpProxyClient( TestHosts.Host ).Handshake( new ProxyStream( replyText, readSize ), "server", 22 );
 
-      return ( remaining == null ) ? null : Encoding.ASCII.GetString( remaining );
+      return ( remaining == null ) ? null : Encoding.Latin1.GetString( remaining );
     }
 
     /// <summary>
-    /// Reads a proxy's reply, and takes the request without keeping it.
+    /// Reads a proxy's reply, at most readSize bytes a read, and takes the request without keeping
+    /// it.
     /// </summary>
     private class ProxyStream : MemoryStream
     {
-      public ProxyStream( string reply )
-        : base( Encoding.ASCII.GetBytes( reply ), false )
+      private int m_readSize;
+
+      public ProxyStream( string reply, int readSize )
+        : base( Encoding.Latin1.GetBytes( reply ), false )
       {
+        m_readSize = readSize;
+      }
+
+      public override int Read( byte[] buffer, int offset, int count )
+      {
+        return base.Read( buffer, offset, Math.Min( count, m_readSize ) );
       }
 
       public override void Write( byte[] buffer, int offset, int count )

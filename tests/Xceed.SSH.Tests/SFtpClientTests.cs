@@ -173,6 +173,7 @@ namespace Xceed.SSH.Tests
         byte[] buffer = new byte[ 1000 ];
         stream.ReadExactly( buffer );
         Assert.Equal( data.Skip( 500000 ).Take( 1000 ), buffer );
+        stream.Close();
       }
 
       byte[] handle = m_client.OpenReadHandle( file );

@@ -168,7 +168,7 @@ namespace Xceed.SSH.Tests
     }
 
     [Fact]
-    public void RealPath_Version6_WritesControlByte()
+    public void RealPath_Version6_WritesAndReadsControlByte()
     {
       RealPathPayload payload = new RealPathPayload { RequestID = 5, OriginalPath = "/home" };
       payload.SFtp = new Session( 6 );
@@ -178,6 +178,11 @@ namespace Xceed.SSH.Tests
       payload.ComposePaths.Clear();
       payload.ControlByte = SFtpConstants.RealPathControl.ReturnsAbsPathNoControls;
       AssertWrites( Wire( ( byte )16, 5u, "/home", ( byte )1 /* NO_CHECK */ ), payload );
+
+      // The control byte is optional.
+      payload = Read( new RealPathPayload { SFtp = new Session( 6 ) }, Wire( ( byte )16, 5u, "/home" ) );
+      Assert.Equal( "/home", payload.OriginalPath );
+      Assert.Null( payload.ControlByte );
     }
 
     [Fact]

@@ -164,7 +164,7 @@ namespace Xceed.SSH.Protocols
                 }
 
                 if( remaining < Int32.MaxValue )
-                    return (int)this.CurrentRemoteWindowSizeInternal;
+                    return (int)remaining;
                 else
                     return Int32.MaxValue;
             }
@@ -552,7 +552,7 @@ namespace Xceed.SSH.Protocols
             byte id = payload.ID;
             SSHConnectionProtocolChannelState protocolState = this.State;
 
-            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState == SSHConnectionProtocolChannelState.EofTransmit ) && ( id != 97 ) ) )
+            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState <= SSHConnectionProtocolChannelState.EofTransmit ) && ( id != 97 ) ) )
             {
                 throw new SSHChannelClosedException( this, protocolState );
             }
