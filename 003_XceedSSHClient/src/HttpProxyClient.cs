@@ -308,12 +308,7 @@ namespace Xceed.SSH.Client
         do
         {
           readCount = ( ( reply.Content == null ) ? 0 : reply.Content.Length );
-          int bufferCount = state.Buffer.Length;
-
-          if( reply.Type != HttpReplyType.Incomplete )
-          {
-            bufferCount = Math.Min( bufferCount, reply.ContentLength - readCount );
-          }
+          int bufferCount = Math.Min( state.Buffer.Length, reply.ContentLength - readCount );
 
           if( bufferCount == 0 )
             break;
@@ -326,7 +321,7 @@ namespace Xceed.SSH.Client
 
           reply.AddContent( state.Buffer, 0, count );
         }
-        while( ( reply.Type == HttpReplyType.Incomplete ) || ( readCount < reply.ContentLength ) );
+        while( readCount < reply.ContentLength );
 
 
         if( reply.Type == HttpReplyType.Success )
