@@ -535,7 +535,7 @@ namespace Xceed.SSH.Client
 
     public bool FileExists( string path )
     {
-      return FileExists( path, SFtpConstants.ItemType.ForSftpFile, out Attrs _ );
+      return FileExists( path, SFtpConstants.ItemType.File, out Attrs _ );
     }
 
     public bool FileExists( string path, SFtpConstants.ItemType desiredType, out Attrs attributes )
@@ -547,7 +547,7 @@ namespace Xceed.SSH.Client
 
     public bool FolderExists( string path )
     {
-      return FolderExists( path, SFtpConstants.ItemType.ForSftpFolder, out Attrs _ );
+      return FolderExists( path, SFtpConstants.ItemType.Folder, out Attrs _ );
     }
 
     public bool FolderExists( string path, SFtpConstants.ItemType desiredType, out Attrs attributes )
@@ -752,7 +752,7 @@ namespace Xceed.SSH.Client
       path = ToSftpPath( path );
 
       Attrs attributes = new Attrs();
-      attributes.Type = SFtpConstants.ItemType.ForSftpFile;
+      attributes.Type = SFtpConstants.ItemType.File;
 
       SFtpConstants.AccessFlags accessFlags = SFtpConstants.AccessFlags.WriteData | SFtpConstants.AccessFlags.WriteAttributes;
       SFtpConstants.OpenFileFlags openFlags = 0;

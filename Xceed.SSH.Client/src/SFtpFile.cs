@@ -266,7 +266,7 @@ namespace Xceed.SSH.Client
       {
         // The value is staged only and is written at the outermost EndUpdate.
         this.m_info.AccessDateTime = value;
-        this.m_info.ForcedValidAttributeFlags = this.m_info.ForcedValidAttributeFlags.GetValueOrDefault() | SFtpConstants.ValidAttributeFlags.AcessTime | SFtpConstants.ValidAttributeFlags.AcessTime64Bits;
+        this.m_info.ForcedValidAttributeFlags = this.m_info.ForcedValidAttributeFlags.GetValueOrDefault() | SFtpConstants.ValidAttributeFlags.AccessTime | SFtpConstants.ValidAttributeFlags.AccessTime64Bits;
       }
     }
 
@@ -526,13 +526,13 @@ namespace Xceed.SSH.Client
 
       try
       {
-        // A server that doesn't support the requested share mode returns OperationNotDeclared,
+        // A server that doesn't support the requested share mode returns OperationUnsupported,
         // which is reported as an unsupported lock. Other status errors become access-denied.
         sftpStream = this.m_sftpSession.SFtpClient.OpenReadStream( m_fullName, share, true, fileOptions );
       }
       catch( SFtpStatusResponseException e )
       {
-        if( e.StatusResponse.Code == SFtpConstants.StatusResponse.OperationNotDeclared )
+        if( e.StatusResponse.Code == SFtpConstants.StatusResponse.OperationUnsupported )
           throw new UnsupportedFileLockException( share, this, e );
         else
           throw new FileSystem.ItemAccessDeniedException( "Cannot open item on SFtp server for reading. See inner exception for details.", this, e );
@@ -552,7 +552,7 @@ namespace Xceed.SSH.Client
       }
       catch( SFtpStatusResponseException e )
       {
-        if( e.StatusResponse.Code == SFtpConstants.StatusResponse.OperationNotDeclared )
+        if( e.StatusResponse.Code == SFtpConstants.StatusResponse.OperationUnsupported )
           throw new UnsupportedFileLockException( share, this, e );
         else
           throw new FileSystem.ItemAccessDeniedException( "Cannot open item on SFtp server for writing. See inner exception for details.", this, e );

@@ -188,7 +188,7 @@ namespace Xceed.SSH.Client
           m_info.ValidFileAttributes = m_info.ValidFileAttributes ?? SFtpSession.DefaultValidFileAttributes;
           // Adds Attrs to the forced flags so EndUpdate knows to push it. Flags already recorded
           // by other setters are kept by OR-ing.
-          m_info.ForcedValidAttributeFlags = m_info.ForcedValidAttributeFlags.GetValueOrDefault() | SFtpConstants.ValidAttributeFlags.Attrs;
+          m_info.ForcedValidAttributeFlags = m_info.ForcedValidAttributeFlags.GetValueOrDefault() | SFtpConstants.ValidAttributeFlags.FileAttributes;
         }
       }
     }

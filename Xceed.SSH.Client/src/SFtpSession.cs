@@ -57,8 +57,8 @@ namespace Xceed.SSH.Client
     /// </summary>
     public const SFtpConstants.ValidAttributeFlags DefaultSFtpAttributes
       = ( SFtpConstants.ValidAttributeFlags ) (
-      SFtpConstants.ValidAttributeFlags.AcessTime
-      | SFtpConstants.ValidAttributeFlags.AcessTime64Bits
+      SFtpConstants.ValidAttributeFlags.AccessTime
+      | SFtpConstants.ValidAttributeFlags.AccessTime64Bits
       | SFtpConstants.ValidAttributeFlags.CreateTime
       | SFtpConstants.ValidAttributeFlags.CreateTime64Bits
       | SFtpConstants.ValidAttributeFlags.Permissions

@@ -32,7 +32,7 @@ namespace Xceed.SSH.SFtp
 
       // Four bytes for the flags word, present only when it is also read and written.
       if( version >= Constants.SFtpVersion6 )
-        size += 4;
+        size += Core.SSHUInt32.Size;
 
       return ( int )size;
     }

@@ -24,7 +24,7 @@ namespace Xceed.SSH.SFtp
     {
       return ( base.DoGetCurrentSize()
              + Core.SSHString.GetSize( this.Handle )
-             + 4 );
+             + Core.SSHUInt32.Size );
     }
 
     protected override void DoRead( Stream stream, ref int count )

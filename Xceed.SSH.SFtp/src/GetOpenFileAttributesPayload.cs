@@ -33,7 +33,7 @@ namespace Xceed.SSH.SFtp
       // Four bytes for the flags word; below version 6 it is absent and Flags is neither read nor
       // written.
       if( version >= Constants.SFtpVersion6 )
-        size += 4;
+        size += Core.SSHUInt32.Size;
 
       return ( int )size;
     }

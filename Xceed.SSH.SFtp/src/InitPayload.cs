@@ -23,7 +23,7 @@ namespace Xceed.SSH.SFtp
     protected override int DoGetCurrentSize()
     {
       return ( base.DoGetCurrentSize()
-             + 4 );
+             + Core.SSHUInt32.Size );
     }
 
     protected override void DoRead( Stream stream, ref int count )

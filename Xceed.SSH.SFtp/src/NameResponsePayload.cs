@@ -37,7 +37,7 @@ namespace Xceed.SSH.SFtp
       uint size = 0;
       size += ( uint )base.DoGetCurrentSize();
       // The count is always written, so an empty list still costs four bytes.
-      size += 4;  // FilenameAttributesPair count
+      size += Core.SSHUInt32.Size;  // FilenameAttributesPair count
 
       if( this.FilenameAttributesPairs != null )
       {

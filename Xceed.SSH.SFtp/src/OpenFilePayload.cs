@@ -56,12 +56,12 @@ namespace Xceed.SSH.SFtp
       // Version 6 uses two words, older versions one; this must agree with DoWrite.
       if( version >= Constants.SFtpVersion6 )
       {
-        size += 4; // For the DesiredAccess field.
-        size += 4; // For the Flags field.
+        size += Core.SSHUInt32.Size; // For the DesiredAccess field.
+        size += Core.SSHUInt32.Size; // For the Flags field.
       }
       else
       {
-        size += 4; // For the Flags field.
+        size += Core.SSHUInt32.Size; // For the Flags field.
       }
 
       size += ( uint )Attrs.GetSize( this.Attributes );

@@ -26,7 +26,7 @@ namespace Xceed.SSH.SFtp
       return ( base.DoGetCurrentSize()
              + Core.SSHString.GetSize( this.Handle )
              + 8
-             + 4 );
+             + Core.SSHUInt32.Size );
     }
 
     protected override void DoRead( Stream stream, ref int count )

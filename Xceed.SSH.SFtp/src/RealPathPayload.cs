@@ -78,8 +78,7 @@ namespace Xceed.SSH.SFtp
           this.ControlByte = ( SFtpConstants.RealPathControl )Core.SSHByte.Read( stream, ref count );
           while( true )
           {
-            string path = Core.SSHString.Read( stream, System.Text.Encoding.UTF8, ref count );
-            this.ComposePaths.Add( path );
+            this.ComposePaths.Add( Core.SSHString.Read( stream, System.Text.Encoding.UTF8, ref count ) );
           }
         }
         catch( EndOfStreamException )

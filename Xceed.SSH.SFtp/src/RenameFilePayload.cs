@@ -37,7 +37,7 @@ namespace Xceed.SSH.SFtp
       set
       {
         // A null SFtp counts as version 6, so the flags field is included.
-        int EffectiveVersion = 6;
+        int EffectiveVersion = Constants.SFtpVersion6;
 
         if( value != null )
           EffectiveVersion = value.EffectiveServerVersion;
@@ -58,8 +58,8 @@ namespace Xceed.SSH.SFtp
       TotalSize += SSHString.GetSize( this.NewPath, Encoding.UTF8 );
       // The flags uint32 exists only from version 6 on. Size, read and write must use the same
       // test or the byte count will not match what is written.
-      if( VersionInternal >= 6 )
-        TotalSize += 4; //Flags
+      if( VersionInternal >= Constants.SFtpVersion6 )
+        TotalSize += SSHUInt32.Size; //Flags
 
       return TotalSize;
     }
@@ -70,7 +70,7 @@ namespace Xceed.SSH.SFtp
 
       this.OldPath = SSHString.Read( stream, Encoding.UTF8, ref count );
       this.NewPath = SSHString.Read( stream, Encoding.UTF8, ref count );
-      if( VersionInternal >= 6 )
+      if( VersionInternal >= Constants.SFtpVersion6 )
         this.Flags = (SFtpConstants.RenameFlags)SSHUInt32.Read( stream, ref count );
     }
 
@@ -81,7 +81,7 @@ namespace Xceed.SSH.SFtp
       Written += base.DoWrite( stream );
       Written += SSHString.Write( this.OldPath, Encoding.UTF8, stream );
       Written += SSHString.Write( this.NewPath, Encoding.UTF8, stream );
-      if( VersionInternal >= 6 )
+      if( VersionInternal >= Constants.SFtpVersion6 )
         Written += SSHUInt32.Write( (int)this.Flags, stream );
 
       return Written;

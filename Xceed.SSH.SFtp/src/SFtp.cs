@@ -123,12 +123,12 @@ namespace Xceed.SSH.SFtp
          TraceWriterInternal.Write( "SFtp.Connect(): Client requested version '{1}'. SFtp server specified version '{0}' of the SFtp protocol.", serverVersion.Version, ClientVersionInternal.Version );
 
 
-         int versionCount = serverVersion.Extensions.Count;
+         int extensionCount = serverVersion.Extensions.Count;
 
-         if( versionCount > 0 )
+         if( extensionCount > 0 )
          {
             TraceWriterInternal.WriteLine( " Server extensions:" );
-            for( int i = 0; i < versionCount; i++ )
+            for( int i = 0; i < extensionCount; i++ )
             {
                TraceWriterInternal.WriteLine( "  - {0}", serverVersion.Extensions[ i ] );
             }
@@ -147,11 +147,11 @@ namespace Xceed.SSH.SFtp
             if( extIdx >= 0 )
             {
                VersionSelectPayload versionSelect = new VersionSelectPayload();
-               byte[] vSelectData = serverVersion.ExtensionData[ extIdx ];
+               byte[] versionsData = serverVersion.ExtensionData[ extIdx ];
 
-               TraceWriterInternal.WriteLine( "SFtp.Connect(): 'versions' extension found. {0} bytes", vSelectData.Length );
+               TraceWriterInternal.WriteLine( "SFtp.Connect(): 'versions' extension found. {0} bytes", versionsData.Length );
 
-               string serverVersions = System.Text.Encoding.ASCII.GetString( vSelectData );
+               string serverVersions = System.Text.Encoding.ASCII.GetString( versionsData );
                TraceWriterInternal.WriteLine( "SFtp.Connect(): server supports versions {0}", serverVersions );
 
                // Will re-negotiate.
@@ -218,21 +218,21 @@ namespace Xceed.SSH.SFtp
          // The server's version, changed to 6 above if re-negotiation succeeded. Only 3 and 6 are
          // accepted when it differs from the client's request. For example, client 4 and server 5
          // throws.
-         int negociatedVersion = serverVersion.Version;
+         int negotiatedVersion = serverVersion.Version;
 
-         if( negociatedVersion == ClientVersionInternal.Version ) // as is, or as re-negotiated...
+         if( negotiatedVersion == ClientVersionInternal.Version ) // as is, or as re-negotiated...
          {
-            TraceWriterInternal.WriteLine( "SFtp.Connect(): Client and server agree on using version '{0}' of the SFtp protocol.", negociatedVersion );
+            TraceWriterInternal.WriteLine( "SFtp.Connect(): Client and server agree on using version '{0}' of the SFtp protocol.", negotiatedVersion );
          }
          // Implementation limitation: we only suppoprt SFtp V3 and V6
-         else if( ( negociatedVersion == (int)SFtpConstants.ProtocolVersion.v3 ) || ( negociatedVersion == (int)SFtpConstants.ProtocolVersion.v6 ) )
+         else if( ( negotiatedVersion == (int)SFtpConstants.ProtocolVersion.v3 ) || ( negotiatedVersion == (int)SFtpConstants.ProtocolVersion.v6 ) )
          {
-            TraceWriterInternal.WriteLine( "SFtp.Connect(): Client agrees to use version '{0}' of the SFtp protocol.", negociatedVersion );
+            TraceWriterInternal.WriteLine( "SFtp.Connect(): Client agrees to use version '{0}' of the SFtp protocol.", negotiatedVersion );
          }
          else
          {
             // In any other case, its because SFtp version is not supported.
-            throw new UnsupportedSFtpVersionException( ClientVersionInternal.Version, negociatedVersion );
+            throw new UnsupportedSFtpVersionException( ClientVersionInternal.Version, negotiatedVersion );
          }
 
 
@@ -296,18 +296,17 @@ namespace Xceed.SSH.SFtp
          {
             exception = null;
 
-            string path2 = String.Empty;
+            string realPath = String.Empty;
 
             if( response.FilenameAttributesPairs.Length > 0 )
             {
-               path2 = response.FilenameAttributesPairs[ 0 ].Filename;
+               realPath = response.FilenameAttributesPairs[ 0 ].Filename;
                attributes = response.FilenameAttributesPairs[ 0 ].Attributes;
-               string longName = response.FilenameAttributesPairs[ 0 ].Longname;
 
                // Customer API requirement...
-               if( getAttributes && ( EffectiveServerVersion < 6 ) )
+               if( getAttributes && ( EffectiveServerVersion < Constants.SFtpVersion6 ) )
                {
-                  attributes = GetItemAttributes( path2, SFtpConstants.ValidAttributeFlags.None );
+                  attributes = GetItemAttributes( realPath, SFtpConstants.ValidAttributeFlags.None );
                }
 
             }
@@ -316,7 +315,7 @@ namespace Xceed.SSH.SFtp
                throw new SFtpException( "GetRealPath()'s reply did not contain any filenames." );
             }
 
-            return ( path2 );
+            return ( realPath );
          }
 
          StatusResponsePayload statusResponse = (StatusResponsePayload)reply;
@@ -333,7 +332,7 @@ namespace Xceed.SSH.SFtp
       }
       #endregion
 
-      #region File/Directory Attribute ( SSH_FXP_LSTAT & SSH_FXP_FSTAT )
+      #region File/Directory Attribute ( SSH_FXP_STAT & SSH_FXP_FSTAT )
       /// <summary>
       /// Returns null for no-such-file or no-such-path. Any other status throws.
       /// </summary>
@@ -429,11 +428,9 @@ namespace Xceed.SSH.SFtp
 
          if( response.Code != SFtpConstants.StatusResponse.SSH_FX_OK )
          {
-            StatusResponsePayload failReponse = response;
+            TraceWriterInternal.WriteLine( "SFtp.SetItemAttributes() received status code '{0}'", response.Code );
 
-            TraceWriterInternal.WriteLine( "SFtp.SetItemAttributes() received status code '{0}'", failReponse.Code );
-
-            throw new SFtpStatusResponseException( failReponse, "SFtp.SetItemAttributes( {0} ) got a status: {1}: {2}.", path, failReponse.Code, failReponse.Message );
+            throw new SFtpStatusResponseException( response, "SFtp.SetItemAttributes( {0} ) got a status: {1}: {2}.", path, response.Code, response.Message );
          }
       }
 
@@ -444,21 +441,21 @@ namespace Xceed.SSH.SFtp
       public bool ItemExists( string path, SFtpConstants.ItemType desiredType, out Attrs attributes )
       {
          SFtpStatusResponseException exception;
-         bool fileExists;
+         bool itemExists;
 
          attributes = null;
 
-         if( this.EffectiveServerVersion < 6 )
+         if( this.EffectiveServerVersion < Constants.SFtpVersion6 )
          {
             try
             {
                attributes = GetItemAttributes( path, SFtpConstants.ValidAttributeFlags.None );
 
-               fileExists = ( attributes != null );
+               itemExists = ( attributes != null );
             }
             catch( SFtpStatusResponseException )
             {
-               fileExists = false;
+               itemExists = false;
             }
          }
          else
@@ -470,15 +467,15 @@ namespace Xceed.SSH.SFtp
 
             if( exception == null )
             {
-               fileExists = ( attributes.Type == desiredType );
+               itemExists = ( attributes.Type == desiredType );
             }
             else
             {
-               fileExists = false;
+               itemExists = false;
             }
          }
 
-         return ( fileExists );
+         return ( itemExists );
       }
       #endregion
 
@@ -602,7 +599,7 @@ namespace Xceed.SSH.SFtp
          request.Flags = flags;
          request.Attributes = attributes;
 
-         if( EffectiveServerVersion >= 6 )
+         if( EffectiveServerVersion >= Constants.SFtpVersion6 )
          {
             TraceWriterInternal.WriteLine( "SFtp.OpenFile() '{0}', Access: '{1}', Flags: '{2}'", request.Filename, request.DesiredAccess, request.Flags );
          }
@@ -889,20 +886,20 @@ namespace Xceed.SSH.SFtp
 
          byte[] readBuffer = ReceiveReadFileResponse( request );
 
-         int receivedlength = readBuffer.Length;
+         int receivedLength = readBuffer.Length;
 
          // SFTP Extension: Stream-read extension can return message-sized read-buffers (where SFtp V3 is limited to 32KB).
          // Should not happen, but if reeived buffered is too long, don't blow-up....
-         if( receivedlength > count )
+         if( receivedLength > count )
          {
-            TraceWriterInternal.WriteLine( "SFtp.ReadFile() **Protocol violation** Received {0} bytes > requested bytes of {1}. File offset {2}. Buffer offset {3}. Buffering remaining data", receivedlength, count, offset, bufferOffset );
-            receivedlength = count;
+            TraceWriterInternal.WriteLine( "SFtp.ReadFile() **Protocol violation** Received {0} bytes > requested bytes of {1}. File offset {2}. Buffer offset {3}. Buffering remaining data", receivedLength, count, offset, bufferOffset );
+            receivedLength = count;
          }
 
          // The caller's buffer must have room for count bytes from bufferOffset.
-         System.Buffer.BlockCopy( readBuffer, 0, buffer, bufferOffset, receivedlength );
+         System.Buffer.BlockCopy( readBuffer, 0, buffer, bufferOffset, receivedLength );
 
-         return ( receivedlength );
+         return ( receivedLength );
       }
 
       public IAsyncResult BeginReadFile( byte[] handle, long offset, int count, AsyncCallback callback, object state )

@@ -86,7 +86,7 @@ namespace Xceed.SSH.SFtp
       /// <summary>
       /// SSH_FX_OP_UNSUPPORTED: the server can't do what was asked, e.g. a share mode.
       /// </summary>
-      OperationNotDeclared = 8,
+      OperationUnsupported = 8,
       SSH_FX_NO_SUCH_PATH = 10,
 
       NoSuchFile = SSH_FX_NO_SUCH_FILE,
@@ -120,11 +120,9 @@ namespace Xceed.SSH.SFtp
       ChangeTime = 0x00008000,
       Extended = 0x80000000,
 
-      AcessTime = AccessTime,
-      Attrs = FileAttributes,
       // Times go out as 64-bit seconds from version 4 on; asking for them with their sub-second
       // part is what these names add.
-      AcessTime64Bits = SubsecondTimes,
+      AccessTime64Bits = SubsecondTimes,
       CreateTime64Bits = SubsecondTimes,
       ModifyTime64Bits = SubsecondTimes
     }
@@ -146,9 +144,7 @@ namespace Xceed.SSH.SFtp
       Fifo = 9,
 
       File = RegularFile,
-      ForSftpFile = RegularFile,
-      Folder = Directory,
-      ForSftpFolder = Directory
+      Folder = Directory
     }
 
     /// <summary>

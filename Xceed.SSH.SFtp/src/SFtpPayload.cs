@@ -36,7 +36,7 @@ namespace Xceed.SSH.SFtp
     /// </summary>
     public static int GetEffectiveSFtpVersion( SFtp sftp )
     {
-      int EffectiveVersion = 6;
+      int EffectiveVersion = Constants.SFtpVersion6;
       if( sftp != null )
       {
         EffectiveVersion = sftp.EffectiveServerVersion;

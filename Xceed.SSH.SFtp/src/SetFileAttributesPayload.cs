@@ -65,7 +65,7 @@ namespace Xceed.SSH.SFtp
         }
         else
         {
-          EffectiveVersion = 6;
+          EffectiveVersion = Constants.SFtpVersion6;
         }
 
         if( this.Attributes == null )

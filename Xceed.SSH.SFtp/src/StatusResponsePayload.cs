@@ -34,7 +34,7 @@ namespace Xceed.SSH.SFtp
     {
       return 0
         + base.DoGetCurrentSize()
-        + 4 //Code
+        + SSHUInt32.Size //Code
         + SSHString.GetSize( this.Message, Encoding.UTF8 )
         + SSHString.GetSize( this.LanguageTag, Encoding.ASCII );
     }

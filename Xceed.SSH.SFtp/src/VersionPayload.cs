@@ -63,18 +63,18 @@ namespace Xceed.SSH.SFtp
       this.Extensions.Clear();
       this.ExtensionData.Clear();
 
-      string Extension;
-      byte[] ExtensionData = null;
+      string extensionName;
+      byte[] extensionData = null;
 
       try
       {
         // Each extension is a name string followed by a data string. The two lists stay
         // index-aligned, one entry per pair.
-        while( SSHString.TryRead( stream, Encoding.ASCII, out Extension, ref count ) )
+        while( SSHString.TryRead( stream, Encoding.ASCII, out extensionName, ref count ) )
         {
-          this.Extensions.Add( Extension );
-          SSHString.Read( stream, ref ExtensionData, ref count );
-          this.ExtensionData.Add( ExtensionData );
+          this.Extensions.Add( extensionName );
+          SSHString.Read( stream, ref extensionData, ref count );
+          this.ExtensionData.Add( extensionData );
         }
       }
       catch( EndOfStreamException )

@@ -153,7 +153,7 @@ namespace Xceed.SSH.Tests
     public void OpenFile_Version3_WritesPflagsAndV3Attrs()
     {
       OpenFilePayload payload = new OpenFilePayload( new Session( 3 ) ) { RequestID = 9, Filename = "f", DesiredAccess = SFtpConstants.AccessFlags.WriteData, Flags = SFtpConstants.OpenFileFlags.CreateTruncate };
-      payload.Attributes.Type = SFtpConstants.ItemType.ForSftpFile;
+      payload.Attributes.Type = SFtpConstants.ItemType.File;
 
       AssertWrites( Wire( ( byte )3, 9u, "f", 0x1Au /* WRITE | CREAT | TRUNC */, 0x0u ), payload );
     }
@@ -162,7 +162,7 @@ namespace Xceed.SSH.Tests
     public void OpenFile_Version6_WritesAccessFlagsAndTypeByte()
     {
       OpenFilePayload payload = new OpenFilePayload( new Session( 6 ) ) { RequestID = 9, Filename = "f", DesiredAccess = SFtpConstants.AccessFlags.WriteData, Flags = SFtpConstants.OpenFileFlags.CreateTruncate };
-      payload.Attributes.Type = SFtpConstants.ItemType.ForSftpFile;
+      payload.Attributes.Type = SFtpConstants.ItemType.File;
 
       AssertWrites( Wire( ( byte )3, 9u, "f", 0x2u /* ACE4_WRITE_DATA */, 0x1u /* CREATE_TRUNCATE */, 0x0u, ( byte )1 ), payload );
     }
