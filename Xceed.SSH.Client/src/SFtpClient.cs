@@ -42,8 +42,8 @@ namespace Xceed.SSH.Client
       // wrap around there. The threshold is half the initial size, so with these defaults the
       // window is topped up once it falls below about 1 GB.
       LocalWindowInitialSizeInternal = 0x7fffffff;
-      LocalWindowAdjustmentThresholdInternal = 0x3fffffff;
-      LocalWindowTargetSizeInternal = 0x7fffffff;
+      LocalWindowAdjustmentThresholdInternal = SSHConnectionProtocolChannel.DefaultWindowSizeAdjustThreshold;
+      LocalWindowTargetSizeInternal = SSHConnectionProtocolChannel.DefaultTargetWindowSize;
       MaximumReceivePacketSizeInternal = DefaultMaximumReceivePacketSize;
     }
 
@@ -264,8 +264,8 @@ namespace Xceed.SSH.Client
 
         if( sftpVersion <= 0 )
           sftpVersion = 0;
-        else if( sftpVersion >= 6 )
-          sftpVersion = 6;
+        else if( sftpVersion >= Constants.SFtpVersion6 )
+          sftpVersion = Constants.SFtpVersion6;
 
         SFtpInternal.Connect( sftpVersion, SFTPPacketIOManagerInternal, sendSequenceGenerator );
       }
@@ -358,16 +358,16 @@ namespace Xceed.SSH.Client
       if( disconnectExceptions != null )
       {
         int logCount = 1;
-        traceWriter.WriteLine( "SFtpClient.Disconnect(): threw one or more exceptions but it can be safely ignored. SFtpClient will still disconnect. Exception log is below.", new object[0] );
+        traceWriter.WriteLine( "SFtpClient.Disconnect(): threw one or more exceptions but it can be safely ignored. SFtpClient will still disconnect. Exception log is below." );
 
         //Log all exceptions caught
         foreach( Exception disconnectException in disconnectExceptions )
         {
-          traceWriter.WriteLine( "{0}. {1}: {2}\n{3}", new object[] { logCount, disconnectException.GetType().FullName, disconnectException.Message, disconnectException.StackTrace } );
+          traceWriter.WriteLine( "{0}. {1}: {2}\n{3}", logCount, disconnectException.GetType().FullName, disconnectException.Message, disconnectException.StackTrace );
           //Log inner exceptions if any
           for( Exception innerException = disconnectException.InnerException; innerException != null; innerException = innerException.InnerException )
           {
-            traceWriter.WriteLine( "{0}. Inner exception: {1}: {2}\n{3}", new object[] { logCount, innerException.GetType().FullName, innerException.Message, innerException.StackTrace } );
+            traceWriter.WriteLine( "{0}. Inner exception: {1}: {2}\n{3}", logCount, innerException.GetType().FullName, innerException.Message, innerException.StackTrace );
           }
           logCount++;
         }
@@ -401,7 +401,7 @@ namespace Xceed.SSH.Client
 
       bool canUseNormal = true;
       string realPath = null;
-      if( effectiveSFtpVersion >= 6 )
+      if( effectiveSFtpVersion >= Constants.SFtpVersion6 )
       {
         realPath = SFtpInternal.GetRealPath( path,
                                              SFtpConstants.RealPathControl.ControlsResultsInTypeAndAttrs,
@@ -680,7 +680,7 @@ namespace Xceed.SSH.Client
       finally
       {
         if( remoteStream != null )
-          ( ( IDisposable )remoteStream ).Dispose();
+          remoteStream.Dispose();
       }
 
       return written;
@@ -736,7 +736,7 @@ namespace Xceed.SSH.Client
       finally
       {
         if( remoteStream != null )
-          ( ( IDisposable )remoteStream ).Dispose();
+          remoteStream.Dispose();
       }
 
       return total;
@@ -870,8 +870,7 @@ namespace Xceed.SSH.Client
     {
       SFtpReadStream stream = new SFtpReadStream( this, handle, ownHandle, canSeek, fileOptions );
       
-      var eventArgs = new InitializingSFtpReadStreamEventArgs( stream, fileOptions );
-      OnInitializingSFtpReadStream( eventArgs );
+      OnInitializingSFtpReadStream( new InitializingSFtpReadStreamEventArgs( stream, fileOptions ) );
 
       return stream;
     }

@@ -64,7 +64,7 @@ namespace Xceed.SSH.Client
       Attrs info;
       // The server resolves the path to its canonical form and, in the same call, reports what
       // currently exists there.
-      string rpath = session.SFtpClient.GetRealPath( fullName, out info );
+      string realPath = session.SFtpClient.GetRealPath( fullName, out info );
 
       // Make sure the current item can be represented as a file
       if( info.Type != SFtpConstants.ItemType.None
@@ -82,7 +82,7 @@ namespace Xceed.SSH.Client
       info.Type = SFtpConstants.ItemType.File;
 
       // Project FileSystemPath into SFtpPath
-      this.m_fullName = SFtpSession.ComputeFullName( rpath, out this.m_parentFolder, out this.m_name, false );
+      this.m_fullName = SFtpSession.ComputeFullName( realPath, out this.m_parentFolder, out this.m_name, false );
 
       // Check for invalid path
       if( string.IsNullOrEmpty( this.m_name ) )
@@ -131,7 +131,7 @@ namespace Xceed.SSH.Client
     }
     #endregion
 
-    #region Overriden Methods
+    #region Overridden Methods
 
     /// <seealso cref="AbstractFile.HostedFullName"/>
     public override string HostedFullName
@@ -202,7 +202,7 @@ namespace Xceed.SSH.Client
       get
       {
         // Use >= to include revision protocol versions
-        return ( m_sftpSession.SFtpClient.SFtpServerProtocolVersion >= 6 ) && base.DoHasCreationDateTime;
+        return ( m_sftpSession.SFtpClient.SFtpServerProtocolVersion >= Constants.SFtpVersion6 ) && base.DoHasCreationDateTime;
       }
     }
 
@@ -345,17 +345,17 @@ namespace Xceed.SSH.Client
           SFtpClient client = this.m_sftpSession.SFtpClient;
           // The new path keeps the same parent folder, so this setter only renames and never
           // moves.
-          string ne = m_parentFolder.TrimEnd( System.IO.Path.DirectorySeparatorChar ) + System.IO.Path.DirectorySeparatorChar + value;
+          string newFullName = m_parentFolder.TrimEnd( System.IO.Path.DirectorySeparatorChar ) + System.IO.Path.DirectorySeparatorChar + value;
 
           // The rename goes to the server only when the file exists. Otherwise only the local name
           // changes, for a file that isn't created yet.
           if( client.FileExists( this.m_fullName ) )
-            client.RenameItem( this.m_fullName, ne );
+            client.RenameItem( this.m_fullName, newFullName );
 
           // The fields are updated only after a successful rename, so a failed rename leaves the
           // old name in place.
           this.m_name = value;
-          this.m_fullName = ne;
+          this.m_fullName = newFullName;
         }
         catch( SSHException e )
         {
@@ -448,7 +448,7 @@ namespace Xceed.SSH.Client
       mg_defaultWriteFileShare = share;
     }
 
-    #region Private mthods
+    #region Private methods
 
     protected override void DoRefresh( FileSystemEventsSession session )
     {

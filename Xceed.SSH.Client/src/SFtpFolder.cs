@@ -59,7 +59,7 @@ namespace Xceed.SSH.Client
       Attrs attrs;
       // The server resolves the path to its canonical form. The attributes it returns tell whether
       // the item already exists and what type it is.
-      string remoteReport = session.SFtpClient.GetRealPath( fullName, out attrs );
+      string realPath = session.SFtpClient.GetRealPath( fullName, out attrs );
 
       // Unknown and None are accepted so that a folder object can wrap a path that does not exist
       // yet. Any other existing type, such as a regular file, is rejected.
@@ -75,7 +75,7 @@ namespace Xceed.SSH.Client
 
       // Splits the resolved path into parent and name. An empty name marks the root, which
       // DoIsRoot, DoParentFolder and DoRootFolder rely on.
-      m_fullName = SFtpSession.ComputeFullName( remoteReport, out m_parentFolder, out m_name, true );
+      m_fullName = SFtpSession.ComputeFullName( realPath, out m_parentFolder, out m_name, true );
 
       DoRefresh( attrs );
     }
@@ -199,7 +199,7 @@ namespace Xceed.SSH.Client
       {
         // Creation time is exposed only from SFTP protocol version 6 upward. Below that, the base
         // answer is ignored.
-        return ( m_sftpSession.SFtpClient.SFtpServerProtocolVersion >= 6 ) && base.DoHasCreationDateTime;
+        return ( m_sftpSession.SFtpClient.SFtpServerProtocolVersion >= Constants.SFtpVersion6 ) && base.DoHasCreationDateTime;
       }
     }
 
@@ -358,17 +358,17 @@ namespace Xceed.SSH.Client
 
           // Builds the new path beside the current one. Trimming the separator avoids a doubled
           // "//" when the parent is the root "/".
-          string newName = m_parentFolder.TrimEnd( Path.DirectorySeparatorChar ) + Path.DirectorySeparatorChar + value;
+          string newPath = m_parentFolder.TrimEnd( Path.DirectorySeparatorChar ) + Path.DirectorySeparatorChar + value;
 
           // The remote rename happens only if the folder exists. Otherwise only the local name and
           // path change, which lets a not-yet-created folder be renamed before DoCreate.
           if( client.FolderExists( m_fullName ) )
           {
-            m_sftpSession.SFtpClient.RenameItem( m_fullName, newName );
+            m_sftpSession.SFtpClient.RenameItem( m_fullName, newPath );
           }
 
           m_name = value;
-          m_fullName = newName + Path.DirectorySeparatorChar;
+          m_fullName = newPath + Path.DirectorySeparatorChar;
         }
         catch( SSHException sshEx )
         {
@@ -537,15 +537,15 @@ namespace Xceed.SSH.Client
 
     public override bool IsSameAs( FileSystemItem target )
     {
-      SFtpFolder dotsharpTarget = target as SFtpFolder;
+      SFtpFolder other = target as SFtpFolder;
 
-      if( dotsharpTarget == null )
+      if( other == null )
         return false;
 
       // Folders are equal only within the same session object, compared by full path with case
       // preserved.
-      return ( ( dotsharpTarget.m_sftpSession == m_sftpSession )
-        && ( dotsharpTarget.FullName == m_fullName ) );
+      return ( ( other.m_sftpSession == m_sftpSession )
+        && ( other.FullName == m_fullName ) );
     }
 
     protected override bool IsPathRooted( string path )

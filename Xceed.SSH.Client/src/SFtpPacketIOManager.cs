@@ -109,7 +109,7 @@ namespace Xceed.SSH.Client
     /// </summary>
     private class SFtpChannelDataPayload : ChannelDataPayloadBase
     {
-      #region Pivate Fields
+      #region Private Fields
       private SSHPacketPayload m_payload;
       private int m_payloadSize;
       private byte[] m_data;
@@ -180,11 +180,7 @@ namespace Xceed.SSH.Client
       override protected int DoGetCurrentSize()
       {
         // The 4 bytes are the length prefix written before the payload or the data slice.
-        int windowConsumption = 4 + this.ComputeWindowDataConsumption();
-        int size = base.DoGetCurrentSize();
-        size = windowConsumption + size;
-
-        return size;
+        return SSHUInt32.Size + this.ComputeWindowDataConsumption() + base.DoGetCurrentSize();
       }
 
       override protected void DoRead( Stream stream, ref int count )
@@ -198,7 +194,7 @@ namespace Xceed.SSH.Client
 
         if( m_data == null )
         {
-          SSHUInt32.Write( 4 + m_payloadSize, stream, ref count );
+          SSHUInt32.Write( SSHUInt32.Size + m_payloadSize, stream, ref count );
           SSHUInt32.Write( m_payloadSize, stream, ref count );
           m_payload.Write( stream, ref count );
         }
@@ -214,7 +210,7 @@ namespace Xceed.SSH.Client
       {
         // Must match what DoWrite emits after its 4-byte prefix: the length-prefixed payload when
         // there is no slice, otherwise the slice count.
-        return ( m_data == null ) ? 4 + m_payloadSize : m_count;
+        return ( m_data == null ) ? SSHUInt32.Size + m_payloadSize : m_count;
       }
 
       /// <summary>
@@ -270,7 +266,7 @@ namespace Xceed.SSH.Client
     }
     #endregion
 
-    #region ISSHPacketIOManager Members
+    #region SSHPacketIOManager Members
     /// <summary>
     /// Connects this manager on top of an open channel. The outer manager carries the bytes, while
     /// this one parses transfer packets from the outer channel's data.
@@ -341,7 +337,7 @@ namespace Xceed.SSH.Client
       m_sftpIOManagerInternal = null;
     }
 
-    /// <see cref="Xceed.SSH.Core.ISSHPacketIOManager.SendPayload"/>
+    /// <see cref="Xceed.SSH.Core.SSHPacketIOManager.SendPayload"/>
     public override int SendPayload( SSHPacketPayload payload, bool trace )
     {
       SFtpChannelState channelState = (SFtpChannelState)ChannelInternal.State;

@@ -32,7 +32,7 @@ namespace Xceed.SSH.Client
 
     /// <summary>
     /// Signalled to stop a blocked receive; when the receive then returns no payload, Read returns
-    /// 0 even if bytes were already copied.
+    /// the bytes already copied.
     /// </summary>
     private WaitHandle m_endRead;
 

@@ -56,29 +56,26 @@ namespace Xceed.SSH.Client
     /// The default SFtp attributes used to request a remote file's attributes.
     /// </summary>
     public const SFtpConstants.ValidAttributeFlags DefaultSFtpAttributes
-      = ( SFtpConstants.ValidAttributeFlags ) (
-      SFtpConstants.ValidAttributeFlags.AccessTime
+      = SFtpConstants.ValidAttributeFlags.AccessTime
       | SFtpConstants.ValidAttributeFlags.AccessTime64Bits
       | SFtpConstants.ValidAttributeFlags.CreateTime
       | SFtpConstants.ValidAttributeFlags.CreateTime64Bits
       | SFtpConstants.ValidAttributeFlags.Permissions
       | SFtpConstants.ValidAttributeFlags.ModifyTime
       | SFtpConstants.ValidAttributeFlags.ModifyTime64Bits
-      | SFtpConstants.ValidAttributeFlags.Size );
+      | SFtpConstants.ValidAttributeFlags.Size;
 
     /// <summary>
-    /// The default SFtp attributes used to request a remote file's attributes.
+    /// The attribute bits taken as valid when the server gave no valid mask.
     /// </summary>
     public const Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits DefaultValidFileAttributes
-      = ( Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits )
-      (
-      Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.ReadOnly
+      = Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.ReadOnly
       | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.Archive
       | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.Compressed
       | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.Hidden
       | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.System
       | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.Encrypted
-      | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.SparseFile );
+      | Xceed.SSH.SFtp.SFtpConstants.FileAttributeBits.SparseFile;
 
     /// <summary>
     /// The minimum length of a stream's buffer, in bytes.
@@ -219,7 +216,7 @@ namespace Xceed.SSH.Client
     }
     #endregion
 
-    #region IDispose Members
+    #region IDisposable Members
 
     /// <summary>
     /// Deterministic disposal disconnects the SFtp client and suppresses the finalizer, so
@@ -515,10 +512,10 @@ namespace Xceed.SSH.Client
 
       // This assumes ValidFileAttributes and FileAttributes both have values whenever the
       // FileAttributes flag is set. If either is null, .Value throws.
-      SFtpConstants.FileAttributeBits valid = ( SFtpConstants.FileAttributeBits ) attributes.ValidFileAttributes.Value;
+      SFtpConstants.FileAttributeBits valid = attributes.ValidFileAttributes.Value;
       // Bits that the server didn't mark as valid are masked off, so an unsupported bit is never
       // reported as set.
-      SFtpConstants.FileAttributeBits fileattrs = ( SFtpConstants.FileAttributeBits ) attributes.FileAttributes.Value & valid;
+      SFtpConstants.FileAttributeBits fileattrs = attributes.FileAttributes.Value & valid;
 
       if( ( fileattrs & SFtpConstants.FileAttributeBits.ReadOnly ) != 0 )
         result |= FileAttributes.ReadOnly;
@@ -632,18 +629,18 @@ namespace Xceed.SSH.Client
     /// <summary>
     /// Compute the full name (prepended path + name) from a path and a name.
     /// Otputs the parents path and name seperatly.
-    /// Automatically adds a trailing backslash ('\') if asked and the item is not the root.
+    /// Automatically adds a trailing separator if asked and the item is not the root.
     /// </summary>
     /// <param name="fullName"></param>
     /// <param name="parentFolder"></param>
     /// <param name="name"></param>
-    /// <param name="addTrailingBackslash"></param>
+    /// <param name="addTrailingSeparator"></param>
     /// <returns></returns>
     public static string ComputeFullName(
       string absolutePath,
       out string parentFolder,
       out string name,
-      bool addTrailingBackslash )
+      bool addTrailingSeparator )
     {
       // Compute the item's name
       name = Xceed.Utils.Paths.Path.GetFileNameSimple( absolutePath );
@@ -664,7 +661,7 @@ namespace Xceed.SSH.Client
         // The result always starts with exactly one separator. For example, "\a\b\" becomes
         // "\a\b", or "\a\b\" when a trailing separator is asked for.
         fullName = System.IO.Path.DirectorySeparatorChar + fullName;
-        if( addTrailingBackslash )
+        if( addTrailingSeparator )
           fullName += System.IO.Path.DirectorySeparatorChar;
       }
       else
@@ -680,13 +677,13 @@ namespace Xceed.SSH.Client
     /// <summary>
     /// Compute the full name (prepended path + name) from a path and a name.
     /// Fixes parentFolder path and namen.
-    /// Automatically adds a trailing backslash ('\') if asked.
+    /// Automatically adds a trailing separator if asked.
     /// </summary>
     /// <param name="parentFolder"></param>
     /// <param name="name"></param>
-    /// <param name="addTrailingBackslash"></param>
+    /// <param name="addTrailingSeparator"></param>
     /// <returns></returns>
-    public static string ComputeFullName( ref string parentFolder, string name, bool addTrailingBackslash )
+    public static string ComputeFullName( ref string parentFolder, string name, bool addTrailingSeparator )
     {
       // Fix the parent path
       parentFolder = System.IO.Path.DirectorySeparatorChar + parentFolder.TrimStart( System.IO.Path.DirectorySeparatorChar ).TrimEnd( System.IO.Path.DirectorySeparatorChar );
@@ -704,7 +701,7 @@ namespace Xceed.SSH.Client
       fullName = fullName + name;
 
       // Add the '\' at the end of the provided paths
-      if( addTrailingBackslash )
+      if( addTrailingSeparator )
         fullName += System.IO.Path.DirectorySeparatorChar;
 
       return fullName;
