@@ -237,7 +237,7 @@ namespace Xceed.SSH.Client
       {
         socketStream.Write( sentBytes, 0, sentBytes.Length );
 
-        AsyncReceiveState state = new AsyncReceiveState();
+        ReceiveState state = new ReceiveState();
 
         byte[] remainingBuffer = null;
         string line = null;
@@ -385,9 +385,9 @@ namespace Xceed.SSH.Client
     /// Holds a fixed 4096-byte receive buffer and a text cache of the bytes received but not yet
     /// consumed.
     /// </summary>
-    private class AsyncReceiveState
+    private class ReceiveState
     {
-      public AsyncReceiveState()
+      public ReceiveState()
       {
       }
 

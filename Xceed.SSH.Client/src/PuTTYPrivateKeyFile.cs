@@ -91,7 +91,7 @@ namespace Xceed.SSH.Client
 
     #endregion
 
-    #region IDisposable Members
+    #region Finalizer
 
     ~PuTTYPrivateKeyFile()
     {
@@ -451,8 +451,7 @@ namespace Xceed.SSH.Client
           }
 
           hash = sha1.Hash;
-          int hashLength = hash.Length;
-          numBytes = Math.Min( bytesLeft, hashLength );
+          numBytes = Math.Min( bytesLeft, hash.Length );
           Buffer.BlockCopy( hash, 0, keyBuffer, keyByteIndex, numBytes );
           keyByteIndex += numBytes;
           bytesLeft -= numBytes;

@@ -156,17 +156,17 @@ namespace Xceed.SSH.Client
         throw new ArgumentException( "The hostName cannot be empty.", "hostName" );
 
       IPAddress ipAddress;
-      bool isIPv4 = IPAddress.TryParse( hostName, out ipAddress );
+      bool isIPAddress = IPAddress.TryParse( hostName, out ipAddress );
 
       // SOCKS 4 carries only 4-byte IPv4 addresses, so an IPv6 literal is rejected. Anything that
       // does not parse as an address is treated as a host name.
-      if( isIPv4 && ( ipAddress.AddressFamily != AddressFamily.InterNetwork ) )
+      if( isIPAddress && ( ipAddress.AddressFamily != AddressFamily.InterNetwork ) )
         throw new ArgumentException( "Must be an IPv4 address or hostname", "hostName" );
 
       // Throws OverflowException for ports outside 0 to 65535. It is not wrapped in a proxy
       // exception.
       ushort usPort = Convert.ToUInt16( port );
-      byte[] requestDestAddr = isIPv4
+      byte[] requestDestAddr = isIPAddress
           ? ( ipAddress.GetAddressBytes() )
           : ( new byte[] { 0, 0, 0, 1 } );
 
@@ -181,7 +181,7 @@ namespace Xceed.SSH.Client
         .Concat( ( m_userId ?? new byte[] { } ) )
         .Concat( new byte[] { 0x00 } );
 
-      if( !isIPv4 )
+      if( !isIPAddress )
       {
         byte[] asciiBytes;
         if( !TryGetAsciiBytes( hostName, out asciiBytes ) )
@@ -223,12 +223,12 @@ namespace Xceed.SSH.Client
       var buffer = new byte[ nbBytes ];
 
       int offset = 0;
-      int lu = 0;
+      int readByteCount = 0;
       // Loops because one Read may return fewer bytes than requested. Reaching end of stream first
       // is an error.
-      while( ( ( lu = stream.Read( buffer, offset, nbBytes - offset ) ) != 0 ) )
+      while( ( ( readByteCount = stream.Read( buffer, offset, nbBytes - offset ) ) != 0 ) )
       {
-        offset += lu;
+        offset += readByteCount;
         if( offset >= nbBytes )
           return buffer;
       }

@@ -101,7 +101,7 @@ namespace Xceed.SSH.Client
       UInt16 forwardPort = System.Convert.ToUInt16( port );
 
       // Start Authentication negociation wit the proxy server
-      AuthMethod authMethod = NegociateAuthentication( socketStream );
+      AuthMethod authMethod = NegotiateAuthentication( socketStream );
       if( authMethod == AuthMethod.UsernamePassword )
       {
         Authenticate( socketStream );
@@ -110,11 +110,11 @@ namespace Xceed.SSH.Client
       List<byte> connectRequest = new List<byte>();
       // The greeting and connect request both use version 5 and the reply's first byte is checked
       // against 5; a mismatch means the peer is not a SOCKS5 proxy.
-      connectRequest.Add( (byte) 5 );  // SOCKS Version
+      connectRequest.Add( 5 );  // SOCKS Version
       // Command 1 asks the proxy for a TCP stream to the target; bind and UDP associate are not
       // issued here.
-      connectRequest.Add( (byte) 1 );  // TCP Connect command
-      connectRequest.Add( (byte) 0 );  // Reserved Header Byte
+      connectRequest.Add( 1 );  // TCP Connect command
+      connectRequest.Add( 0 );  // Reserved Header Byte
 
       if( validIPAddress == true )
       {
@@ -148,7 +148,7 @@ namespace Xceed.SSH.Client
       // The reply header is version, status, reserved and address type; the bound address and port
       // that follow must be drained even on failure so the stream is positioned correctly.
       byte[] response = ForceReadBytes( socketStream, 4 );
-      byte reply_code = response[ 0 ];
+      byte version = response[ 0 ];
       byte status = response[ 1 ];
       byte reserved = response[ 2 ];
       AddressType responseAddressType = (AddressType) response[ 3 ];
@@ -185,7 +185,7 @@ namespace Xceed.SSH.Client
       // so the caller gets no leftover data.
       ForceReadBytes( socketStream, 2 );
 
-      if( reply_code != 5 )
+      if( version != 5 )
       {
         throw CreateException( "Unexpected SOCKS version. Expecting 5" );
       }
@@ -239,32 +239,32 @@ namespace Xceed.SSH.Client
       }
     }
 
-    private AuthMethod NegociateAuthentication( Stream socketStream )
+    private AuthMethod NegotiateAuthentication( Stream socketStream )
     {
       List<byte> authBytes = new List<byte>();
-      authBytes.Add( (byte) 5 );
+      authBytes.Add( 5 );
 
       // A null user name means only "no authentication" is offered; otherwise both methods are
       // offered and the proxy picks one.
       if( m_userName == null )
       {
-        authBytes.Add( (byte) 1 );
+        authBytes.Add( 1 );
         authBytes.Add( (byte) AuthMethod.NoAuth );
       }
       else
       {
-        authBytes.Add( (byte) 2 );
+        authBytes.Add( 2 );
         authBytes.Add( (byte) AuthMethod.NoAuth );
         authBytes.Add( (byte) AuthMethod.UsernamePassword );
       }
 
       socketStream.Write( authBytes.ToArray(), 0, authBytes.Count );
 
-      byte[] respons = ForceReadBytes( socketStream, 2 );
-      if( respons[ 0 ] != 5 )
+      byte[] response = ForceReadBytes( socketStream, 2 );
+      if( response[ 0 ] != 5 )
         throw CreateException( "Expecting SOCKS version 5 during Authentication negociation" );
 
-      AuthMethod auth = (AuthMethod) respons[ 1 ];
+      AuthMethod auth = (AuthMethod) response[ 1 ];
       // Without credentials the proxy must accept "no authentication"; with credentials either
       // offered method is acceptable and Handshake runs the login only for username/password.
       if( m_userName == null )
@@ -286,7 +286,7 @@ namespace Xceed.SSH.Client
 
       // Sub-negotiation version 1, followed by length-prefixed user name and password; each is
       // limited to 255 bytes by Convert.ToByte.
-      authBuffer.Add( (byte) 1 );
+      authBuffer.Add( 1 );
       authBuffer.Add( System.Convert.ToByte( m_userName.Length ) );
       authBuffer.AddRange( m_userName );
 

@@ -59,7 +59,7 @@ namespace Xceed.SSH.Client
 
         // The payload is cast without a check. Connect passes null, and the cast of null gives
         // null, which then reaches transportProtocol.KeyExchange.
-        var clientKeyExchangeInitialization
+        var serverKeyExchangeInitializationPayload
           = ( KeyExchangeInitializationPayload )serverKeyExchangeInitialization;
 
         SSHTransportLayerProtocol transportProtocol
@@ -81,7 +81,7 @@ namespace Xceed.SSH.Client
 
         try
         {
-          byte[] sharedSecret, sessionIdentifier;
+          byte[] sharedSecret, exchangeHash;
           ISSHKeyExchangeAlgorithm keyExchangeAlgorithm;
           ISSHPublicKeyAlgorithm publicKeyAlgorithm;
           ISSHEncryptionAlgorithm encryptionAlgorithmClientToServer, encryptionAlgorithmServerToClient;
@@ -91,9 +91,9 @@ namespace Xceed.SSH.Client
           // Negotiates the algorithms and produces the shared secret and the exchange hash.
           // Failures here are wrapped or rethrown by the outer catch blocks.
           transportProtocol.KeyExchange(
-            clientKeyExchangeInitialization,
+            serverKeyExchangeInitializationPayload,
             out sharedSecret,
-            out sessionIdentifier,
+            out exchangeHash,
             out keyExchangeAlgorithm,
             out publicKeyAlgorithm,
             out encryptionAlgorithmClientToServer,
@@ -125,9 +125,7 @@ namespace Xceed.SSH.Client
           // keep that first value, and it is passed to DeriveKeys next to the hash of the current
           // exchange.
           if( this.SessionIdentifier == null )
-            this.SessionIdentifier = sessionIdentifier;
-
-          var sessionId = this.SessionIdentifier;
+            this.SessionIdentifier = exchangeHash;
 
           byte[] initialIVClientToServer;
           byte[] initialIVServerToClient;
@@ -140,8 +138,8 @@ namespace Xceed.SSH.Client
           // On the first exchange these two are the same array.
           transportProtocol.DeriveKeys(
             sharedSecret,
-            sessionIdentifier,
-            sessionId,
+            exchangeHash,
+            this.SessionIdentifier,
             keyExchangeAlgorithm,
             out initialIVClientToServer,
             out initialIVServerToClient,
@@ -156,7 +154,7 @@ namespace Xceed.SSH.Client
           transportProtocol.UseNewKeysClientToServer(
             PacketIOManagerInternal,
             sharedSecret,
-            sessionIdentifier,
+            exchangeHash,
             keyExchangeAlgorithm,
             publicKeyAlgorithm,
             encryptionAlgorithmClientToServer,
@@ -292,8 +290,7 @@ namespace Xceed.SSH.Client
         // Peform key exchange with the server
         (( ISSHKeyExchangeProvider )this).KeyExchange( null );
 
-        SSHAuthenticationProtocol authenticationProtocol
-          = this.ProtocolManagerInternal.GetProtocol<SSHAuthenticationProtocol>( true, true );
+        this.ProtocolManagerInternal.GetProtocol<SSHAuthenticationProtocol>( true, true );
 
         // The user authentication service must be granted before any Authenticate overload can
         // succeed.
@@ -421,12 +418,12 @@ namespace Xceed.SSH.Client
       {
         // Reason code 10 with remote set to true. The reason values are therefore not stored on
         // the transport layer. The exception is rethrown after the disconnect.
-        this.Disconnect( true, 10, "During a call to Authenticate(), the remore host closed the connection.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), the remore host closed the connection.", "en" );
         throw;
       }
       catch( SSHTimeoutException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), a timeout occurred.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), a timeout occurred.", "en" );
         throw;
       }
       finally
@@ -454,12 +451,12 @@ namespace Xceed.SSH.Client
       }
       catch( SSHDisconnectedException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), the remore host closed the connection.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), the remore host closed the connection.", "en" );
         throw;
       }
       catch( SSHTimeoutException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), a timeout occurred.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), a timeout occurred.", "en" );
         throw;
       }
       finally
@@ -526,12 +523,12 @@ namespace Xceed.SSH.Client
       }
       catch( SSHDisconnectedException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), the remore host closed the connection.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), the remore host closed the connection.", "en" );
         throw;
       }
       catch( SSHTimeoutException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), a timeout occurred.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), a timeout occurred.", "en" );
         throw;
       }
       finally
@@ -558,12 +555,12 @@ namespace Xceed.SSH.Client
       }
       catch( SSHDisconnectedException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), the remore host closed the connection.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), the remore host closed the connection.", "en" );
         throw;
       }
       catch( SSHTimeoutException )
       {
-        this.Disconnect( true, 10, "During a call to Authenticate(), a timeout occurred.", "en" );
+        this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), a timeout occurred.", "en" );
         throw;
       }
       finally

@@ -143,7 +143,7 @@ namespace Xceed.SSH.Client
         throw new System.ArgumentException( "The server address cannot be null or empty.", "serverAddress" );
       }
 
-      if( port < 0 || port > 65535 )
+      if( port < IPEndPoint.MinPort || port > IPEndPoint.MaxPort )
       {
         throw new ArgumentOutOfRangeException( "port", "The port number is out of range." );
       }

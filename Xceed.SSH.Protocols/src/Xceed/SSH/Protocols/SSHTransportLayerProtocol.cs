@@ -314,12 +314,12 @@ namespace Xceed.SSH.Protocols
         /// <summary>
         /// Sends the client's KEXINIT, takes the server's (already received when the server
         /// started the exchange), negotiates the algorithms and runs the Diffie-Hellman exchange.
-        /// sessionIdentifier is the exchange hash H of this exchange.
+        /// exchangeHash is the hash H of this exchange.
         /// </summary>
         public void KeyExchange(
           KeyExchangeInitializationPayload serverKeyExchangeInitialization,
           out byte[] sharedSecret,
-          out byte[] sessionIdentifier,
+          out byte[] exchangeHash,
           out ISSHKeyExchangeAlgorithm keyExchangeAlgorithm,
           out ISSHPublicKeyAlgorithm publicKeyAlgorithm,
           out ISSHEncryptionAlgorithm encryptionAlgorithmClientToServer,
@@ -367,14 +367,14 @@ namespace Xceed.SSH.Protocols
 
             using( HashAlgorithm hash = diffieHellman.CreateHash() )
             {
-                sessionIdentifier = hash.ComputeHash( hashData.ToArray() );
+                exchangeHash = hash.ComputeHash( hashData.ToArray() );
             }
 
             publicKeyAlgorithm = this.PublicKeyAlgorithmFactoryInternal.Create( names[ 1 ] );
 
             this.ConnectionManagerInternal.TraceWriter.WriteLine( "SSHTransportLayerProtocol.KeyExchange() host key {0} of {1} bits", publicKeyAlgorithm.Name, SSHHostKeyUtils.GetHostKeyLength( publicKeyAlgorithm, reply.HostKey ) );
 
-            if( !publicKeyAlgorithm.VerifySignature( reply.HostKey, sessionIdentifier, reply.Signature ) )
+            if( !publicKeyAlgorithm.VerifySignature( reply.HostKey, exchangeHash, reply.Signature ) )
                 throw new SSHInvalidSignatureException( "The server's signature of the exchange hash does not verify with its " + names[ 1 ] + " host key." );
 
             MemoryStream secretData = new MemoryStream();
@@ -446,7 +446,7 @@ namespace Xceed.SSH.Protocols
         public void UseNewKeysClientToServer(
           SSHPacketIOManager packetIOManager,
           byte[] sharedSecret,
-          byte[] sessionIdentifier,
+          byte[] exchangeHash,
           ISSHKeyExchangeAlgorithm keyExchangeAlgorithm,
           ISSHPublicKeyAlgorithm publicKeyAlgorithm,
           ISSHEncryptionAlgorithm encryptionAlgorithm,
