@@ -1,8 +1,7 @@
 namespace Xceed.SSH.Protocols
 {
     /// <summary>
-    /// A channel message with no field besides the recipient channel: SSH_MSG_CHANNEL_EOF, and
-    /// with other packet types CLOSE, SUCCESS and FAILURE.
+    /// SSH_MSG_CHANNEL_EOF: no field besides the recipient channel.
     /// </summary>
     public class ChannelEofPayload : ChannelPayload
     {

@@ -306,9 +306,7 @@ namespace Xceed.SSH.Protocols
             {
                 if( this.ChannelClosed != null )
                 {
-                    EventArgs e = new EventArgs();
-
-                    this.ChannelClosed( this, e );
+                    this.ChannelClosed( this, new EventArgs() );
                 }
 
                 lock( m_lock )
@@ -324,11 +322,11 @@ namespace Xceed.SSH.Protocols
 
         public long AddToRemoteWindow( int numBytes )
         {
-            UInt32 tmpNum = (UInt32)numBytes;
+            UInt32 unsignedNumBytes = (UInt32)numBytes;
 
             lock( m_lock )
             {
-                this.CurrentRemoteWindowSizeInternal += tmpNum;
+                this.CurrentRemoteWindowSizeInternal += unsignedNumBytes;
                 this.RemoteWindowAdjustedInternal.Set();
 
                 return this.CurrentRemoteWindowSizeInternal;
@@ -345,11 +343,11 @@ namespace Xceed.SSH.Protocols
         public bool SubtractFromRemoteWindow( int numBytes, out long currentRemoteWindowSize )
         {
             bool successful = false;
-            UInt32 tmpNum = (UInt32)numBytes;
+            UInt32 unsignedNumBytes = (UInt32)numBytes;
 
             lock( m_lock )
             {
-                long newRemoteWindowSize = this.CurrentRemoteWindowSizeInternal - tmpNum;
+                long newRemoteWindowSize = this.CurrentRemoteWindowSizeInternal - unsignedNumBytes;
                 this.TraceWriterInternal.WriteLine("SubtractFromRemoteWindow( {1} ) for {0}. Window now {2} bytes", this.RecipientChannelInternal, numBytes, newRemoteWindowSize);
 
                 if( newRemoteWindowSize < 0 )
@@ -373,11 +371,11 @@ namespace Xceed.SSH.Protocols
 
         public long AddToLocalWindow( int numBytes )
         {
-            UInt32 tmpNum = (UInt32)numBytes;
+            UInt32 unsignedNumBytes = (UInt32)numBytes;
 
             lock( m_lock )
             {
-                this.CurrentLocalWindowSizeInternal += tmpNum;
+                this.CurrentLocalWindowSizeInternal += unsignedNumBytes;
 
                 return this.CurrentLocalWindowSizeInternal;
             }
@@ -386,11 +384,11 @@ namespace Xceed.SSH.Protocols
         public bool SubtractFromLocalWindow( int numBytes, out long windowAdjustmentBytes, out long currentLocalWindowSize )
         {
             bool successful;
-            UInt32 tmpNum = (UInt32)numBytes;
+            UInt32 unsignedNumBytes = (UInt32)numBytes;
 
             lock( m_lock )
             {
-                long newLocalWindowSize = this.CurrentLocalWindowSizeInternal - tmpNum;
+                long newLocalWindowSize = this.CurrentLocalWindowSizeInternal - unsignedNumBytes;
 
                 if( newLocalWindowSize <= this.LocalWindowAdjustThresholdInternal)
                     windowAdjustmentBytes = this.LocalWindowTargetSizeInternal - newLocalWindowSize;
@@ -466,7 +464,7 @@ namespace Xceed.SSH.Protocols
                     int maxPacketDataBytes = val <= DefaultTargetWindowSize ? (int)val : Int32.MaxValue;
 
                     val = remotePacketLength - packetOverhead;
-                    int maxMaxSegmentDataBytes = val <= DefaultTargetWindowSize ? (int)val : Int32.MaxValue;
+                    int maxSegmentDataBytes = val <= DefaultTargetWindowSize ? (int)val : Int32.MaxValue;
                     
 
 #if DEBUG
@@ -497,8 +495,8 @@ namespace Xceed.SSH.Protocols
 
                         remoteWindow = this.CurrentRemoteWindowSizeClamped;
                         
-                        maxPacketDataBytes = ( maxMaxSegmentDataBytes <= remoteWindow ) || ( remoteWindow == 0 ) 
-                                ? maxMaxSegmentDataBytes 
+                        maxPacketDataBytes = ( maxSegmentDataBytes <= remoteWindow ) || ( remoteWindow == 0 ) 
+                                ? maxSegmentDataBytes 
                                 : (int) remoteWindow;
 
                     }
@@ -552,7 +550,7 @@ namespace Xceed.SSH.Protocols
             byte id = payload.ID;
             SSHConnectionProtocolChannelState protocolState = this.State;
 
-            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState <= SSHConnectionProtocolChannelState.EofTransmit ) && ( id != 97 ) ) )
+            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState <= SSHConnectionProtocolChannelState.EofTransmit ) && ( id != ChannelClosePayload.PacketType ) ) )
             {
                 throw new SSHChannelClosedException( this, protocolState );
             }
@@ -573,14 +571,14 @@ namespace Xceed.SSH.Protocols
 
                         this.TraceWriterInternal.WriteLine( "Channel {0}/{1} remote window too small at {2} bytes to send {3} bytes of data. Waiting {4}ms for ChannelWindowAdjustPayload", this.SenderChannelInternal, this.RecipientChannelInternal, currentRemoteWindowSize, windowDataConsumed, timeout );
 
-                        bool successful = this.RemoteWindowAdjustedInternal.WaitOne( timeout );
+                        bool windowAdjusted = this.RemoteWindowAdjustedInternal.WaitOne( timeout );
 
                         protocolState = this.State;
 
                         if( protocolState <= SSHConnectionProtocolChannelState.EofTransmit )
                             throw new SSHChannelClosedException( this, protocolState );
 
-                        if( successful == false )
+                        if( windowAdjusted == false )
                         {
                             this.TraceWriterInternal.WriteLine("{0} has timed out after {1}ms waiting for {2}", "   ...SSHConnectionProtocolChannel.WritePacket()", timeout, typeof( ChannelWindowAdjustPayload ).Name);
 
@@ -709,9 +707,7 @@ namespace Xceed.SSH.Protocols
 
         public bool PacketIOManagerPacketHandler( SSHPacketPayload payload )
         {
-            ChannelPayload channelPayload = payload as ChannelPayload;
-
-            return this.PacketIOManagerPacketHandler( channelPayload );
+            return this.PacketIOManagerPacketHandler( payload as ChannelPayload );
         }
 
         public bool PacketIOManagerPacketHandler( ChannelPayload channelPayload )
@@ -742,9 +738,7 @@ namespace Xceed.SSH.Protocols
             if( packet == null )
                 return;
 
-            SSHPacketPayload payload = packet.OpaquePayload;
-
-            this.ProcessPayloadForReceive( payload, true );
+            this.ProcessPayloadForReceive( packet.OpaquePayload, true );
         }
 
         #endregion
@@ -761,7 +755,7 @@ namespace Xceed.SSH.Protocols
             byte id = payload.ID;
             SSHConnectionProtocolChannelState protocolState = this.State;
 
-            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState == SSHConnectionProtocolChannelState.EofReceive ) && ( id != 97 ) ) )
+            if( ( protocolState < SSHConnectionProtocolChannelState.Closed ) || ( ( protocolState == SSHConnectionProtocolChannelState.EofReceive ) && ( id != ChannelClosePayload.PacketType ) ) )
             {
                 throw new SSHChannelClosedException( this, protocolState );
             }

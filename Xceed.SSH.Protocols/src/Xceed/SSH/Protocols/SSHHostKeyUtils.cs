@@ -15,9 +15,9 @@ namespace Xceed.SSH.Protocols
                 return 0;
 
             SshPublicKeyPayload key = keyAlgorithm.ReadPublicKey( hostKey );
-            BigInteger size = ( key is SshRsaPublicKeyPayload ) ? ( ( SshRsaPublicKeyPayload )key ).Modulus : ( ( SshDssPublicKeyPayload )key ).P;
+            BigInteger modulus = ( key is SshRsaPublicKeyPayload ) ? ( ( SshRsaPublicKeyPayload )key ).Modulus : ( ( SshDssPublicKeyPayload )key ).P;
 
-            return ( int )size.GetBitLength();
+            return ( int )modulus.GetBitLength();
         }
     }
 }
