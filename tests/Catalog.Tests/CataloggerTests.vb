@@ -3,7 +3,7 @@ Imports Renlarex.SelleVio.Deployment
 Imports Xunit
 
 ''' <summary>
-''' Job J1: Catalogger.CatalogPath on a real folder tree.
+''' Catalogger.CatalogPath on a real folder tree.
 ''' </summary>
 Public Class CataloggerTests
     ''' <summary>

@@ -10,7 +10,7 @@ using Xunit;
 namespace Xceed.SSH.Tests
 {
   /// <summary>
-  /// The licence check (J13), and the folder (J14) and file (J15) view of the test sshd, which
+  /// The licence check, and the folder and file view of the test sshd, which
   /// begin behind the check: an SFtpClient connected directly, then a session on it.
   /// </summary>
   public class FileSystemTests : IClassFixture<SFtpFixture>

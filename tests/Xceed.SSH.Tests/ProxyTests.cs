@@ -9,7 +9,7 @@ using Xunit;
 namespace Xceed.SSH.Tests
 {
   /// <summary>
-  /// Connections through the test proxies (J6).
+  /// Connections through the test proxies.
   /// </summary>
   public class ProxyTests
   {

@@ -56,7 +56,7 @@ namespace Xceed.SSH.Tests
   }
 
   /// <summary>
-  /// SFtpClient's jobs on OpenSSH (version 3): J8-J12.
+  /// SFtpClient on OpenSSH (version 3): paths, attributes, listing, upload, download, create, remove and rename.
   /// </summary>
   public class SFtpClientTests : IClassFixture<SFtpFixture>
   {
@@ -207,7 +207,7 @@ namespace Xceed.SSH.Tests
   }
 
   /// <summary>
-  /// Version agreement (J7), and a session at version 6 with ProFTPD, where the packets are laid
+  /// Version agreement, and a session at version 6 with ProFTPD, where the packets are laid
   /// out for version 6.
   /// </summary>
   public class SFtpVersionTests

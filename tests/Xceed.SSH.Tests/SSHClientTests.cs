@@ -12,7 +12,7 @@ using Xunit;
 namespace Xceed.SSH.Tests
 {
   /// <summary>
-  /// Connection and the four ways to log in, against the test sshd (J2-J5).
+  /// Connection and the four ways to log in, against the test sshd.
   /// </summary>
   public class SSHClientTests
   {
