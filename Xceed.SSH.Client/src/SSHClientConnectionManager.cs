@@ -416,7 +416,7 @@ namespace Xceed.SSH.Client
       }
       catch( SSHDisconnectedException )
       {
-        // Reason code 10 with remote set to true. The reason values are therefore not stored on
+        // ConnectionLost (10) with remote set to true. The reason values are therefore not stored on
         // the transport layer. The exception is rethrown after the disconnect.
         this.Disconnect( true, ( int )SSHDisconnectReason.ConnectionLost, "During a call to Authenticate(), the remore host closed the connection.", "en" );
         throw;
